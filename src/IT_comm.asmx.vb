@@ -110,7 +110,7 @@ Partial Public Class WovenService
         Dim sqlCmd As SqlCommand
         Dim sqlParameter As New SqlParameter
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

@@ -27,7 +27,7 @@ Partial Public Class WovenService
         Dim Perameter As New SqlParameter
         Dim Warehouseid, companyid, Branchid As Integer
         Dim POReceiptDataset As New DataSet
-        POReceiptDataset = RetDataSet(xmlDoc)
+        POReceiptDataset = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -249,7 +249,7 @@ Partial Public Class WovenService
         Dim Perameter As New SqlParameter
 
         Dim POReceiptDataset As New DataSet
-        POReceiptDataset = RetDataSet(xmlDoc)
+        POReceiptDataset = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()

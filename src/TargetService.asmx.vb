@@ -21,7 +21,7 @@ Partial Public Class WovenService
         Dim prmOptype As New SqlParameter
         Dim Designation_Id As Long
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
 
@@ -88,7 +88,7 @@ Partial Public Class WovenService
         Dim prmOptype As New SqlParameter
         Dim ds As New DataSet
         Dim i As Integer
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -140,7 +140,7 @@ Partial Public Class WovenService
         Dim prmOptype As New SqlParameter
         Dim Customer_Id As Long
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
 

@@ -20,7 +20,7 @@ Partial Public Class WovenService
         Dim sqlComm As SqlCommand
         Dim sqlParam As SqlParameter = New SqlParameter
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -82,7 +82,7 @@ Partial Public Class WovenService
         Dim sqlParam As SqlParameter = New SqlParameter
         Dim lngAccIdGenerated As Long
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Dim rowCnt As Integer
 
         Try
@@ -171,7 +171,7 @@ Partial Public Class WovenService
         Dim sqlParam As SqlParameter = New SqlParameter
         Dim lngAccIdGenerated As Long
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Dim rowCnt As Integer
         Dim EmpID As String
 
@@ -232,7 +232,7 @@ Partial Public Class WovenService
         Dim I As Long
         Dim dsInput As New DataSet
         Dim lngAccIdGenerated As Long
-        dsInput = RetDataSet(xmlDoc)
+        dsInput = cnvtToDs(xmlDoc)
         Dim rowCnt As Long
         Dim Qry As String = ""
         Dim xmlDocument As New XmlDocument

@@ -19,7 +19,7 @@ Partial Public Class WovenService
         Dim Row As Long
         Dim ParamValue As Long
         Dim DtRow As DataRow
-        dsPayment = RetDataSet(xmlDoc)
+        dsPayment = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
@@ -276,7 +276,7 @@ Partial Public Class WovenService
         Dim SqlParamt As New SqlParameter
         Dim dsparameter As New DataSet
         Dim i As Integer
-        dsparameter = RetDataSet(xmlDoc)
+        dsparameter = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
@@ -336,7 +336,7 @@ Partial Public Class WovenService
         Dim SqlParamt As New SqlParameter
         Dim dsparameter As New DataSet
         Dim i As Integer
-        dsparameter = RetDataSet(xmlDoc)
+        dsparameter = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
@@ -383,7 +383,7 @@ Partial Public Class WovenService
         Dim SqlComm As SqlCommand
         Dim SqlParamt As New SqlParameter
         Dim dsApiConfig As New DataSet
-        dsApiConfig = RetDataSet(xmlDoc)
+        dsApiConfig = cnvtToDs(xmlDoc)
         Dim ParamValue As Int64
         Dim dtrow As DataRow
         Try

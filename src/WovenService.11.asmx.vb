@@ -21,7 +21,7 @@ Partial Public Class WovenService
         Dim dsSave As New DataSet
         Dim SqlCmd As SqlCommand
         Dim SqlParameter As New SqlParameter
-        dsSave = RetDataSet(xmlDoc)
+        dsSave = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             ' BeginTransaction needs an open connection, so MakeConnect must run first.
@@ -82,7 +82,7 @@ Public Function EInvoiceLogSave(xmlDoc As XmlDocument) As String
         Dim SqlCmd As SqlCommand
         Dim SqlParameter As New SqlParameter
         Dim i As Integer
-        dsSave = RetDataSet(xmlDoc)
+        dsSave = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

@@ -25,7 +25,7 @@ Partial Public Class WovenService
         Dim cmd As SqlCommand
         Dim Param As New SqlParameter
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Dim i As Integer
         Dim CashId As Long
         Dim ConfirmId As Long

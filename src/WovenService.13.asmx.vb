@@ -10,7 +10,7 @@ Partial Public Class WovenService
         Dim ds As New DataSet
         Dim i As Integer
         Dim PaymentReceiptId As Int64
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -137,7 +137,7 @@ Partial Public Class WovenService
         Dim ds As New DataSet
         Dim i As Integer
         Dim CreditNoteId As Int64
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

@@ -24,7 +24,7 @@ Partial Public Class WovenService
         '============================================================================
         Dim POIndex As Long
         '============================================================================
-        PODetailDs = RetDataSet(xmlDoc)
+        PODetailDs = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -193,7 +193,7 @@ Public Function BillPaymentSave(ByVal xmlDoc As XmlDocument) As String
         '============================================================================
         Dim POIndex As Long
         '============================================================================
-        PODetailDs = RetDataSet(xmlDoc)
+        PODetailDs = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

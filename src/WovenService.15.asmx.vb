@@ -71,7 +71,7 @@ Partial Public Class WovenService
         Dim sqlComm As SqlCommand
         Dim sqlParam As SqlParameter = New SqlParameter
         Dim dsHSetting As New DataSet
-        dsHSetting = RetDataSet(xmlDoc)
+        dsHSetting = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

@@ -20,7 +20,7 @@ Partial Public Class WovenService
         Dim SQLCMD_Upload As SqlCommand
         Dim SqlParam_upload As New SqlParameter
         Dim DSTBS_SALES_PORTAL As New DataSet
-        DSTBS_SALES_PORTAL = RetDataSet(xmlDoc)
+        DSTBS_SALES_PORTAL = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -74,7 +74,7 @@ Partial Public Class WovenService
         Dim SQLCMD_Upload As SqlCommand
         Dim SqlParam_upload As New SqlParameter
         Dim DSTBS_SALES_E_Invoice_E_WAY As New DataSet
-        DSTBS_SALES_E_Invoice_E_WAY = RetDataSet(xmlDoc)
+        DSTBS_SALES_E_Invoice_E_WAY = cnvtToDs(xmlDoc)
         Try
 
             MakeConnect()
@@ -135,7 +135,7 @@ Partial Public Class WovenService
         Dim SQLCMD_HDR As SqlCommand
         Dim SqlParam_hdr As New SqlParameter
         Dim DSTBS_CRM_QUOTATION_HEADER As New DataSet
-        DSTBS_CRM_QUOTATION_HEADER = RetDataSet(xmlDoc)
+        DSTBS_CRM_QUOTATION_HEADER = cnvtToDs(xmlDoc)
         Try
 
             MakeConnect()

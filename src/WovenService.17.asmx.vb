@@ -116,7 +116,7 @@ Partial Public Class WovenService
         Dim SqlComm As SqlCommand
         Dim SqlParam As New SqlParameter
         Dim DS As New DataSet
-        DS = RetDataSet(xmlDoc)
+        DS = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
 

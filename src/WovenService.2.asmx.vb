@@ -18,7 +18,7 @@ Partial Public Class WovenService
         Dim l As Long
         Dim i_Value As Long
         Dim DsXml As New DataSet
-        DsXml = RetDataSet(xmlDoc)
+        DsXml = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -92,7 +92,7 @@ Partial Public Class WovenService
         Dim l As Long
         Dim i_Value As Long
         Dim DsXml As New DataSet
-        DsXml = RetDataSet(xmlDoc)
+        DsXml = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -261,7 +261,7 @@ Partial Public Class WovenService
         Dim l As Long
         Dim i_Value As Long
         Dim DsXml As New DataSet
-        DsXml = RetDataSet(xmlDoc)
+        DsXml = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -371,7 +371,7 @@ Partial Public Class WovenService
         Dim l As Long
         Dim i_Value As Long
         Dim DsXml As New DataSet
-        DsXml = RetDataSet(xmlDoc)
+        DsXml = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

@@ -22,7 +22,7 @@ Partial Public Class WovenService
         Dim Cnt As Integer
         Dim Quotation_Id As Long
 
-        DS = RetDataSet(xmlDoc)
+        DS = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()

@@ -106,7 +106,7 @@ Partial Public Class WovenService
 
         '--- Create a Dataset object 
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -157,7 +157,7 @@ Partial Public Class WovenService
 
         '--- Create a Dataset object 
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -206,7 +206,7 @@ Partial Public Class WovenService
         Dim ds As New DataSet
         Dim SqlCmd As SqlCommand
         Dim ReturnValue As Long = 0
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -319,7 +319,7 @@ Partial Public Class WovenService
         Dim SqlCmd As SqlCommand
 
         Dim ReturnValue As Long
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

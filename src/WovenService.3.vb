@@ -34,7 +34,7 @@ Partial Public Class WovenService
         Dim wareHouse As Long
         Dim exgetdr = New SqlClient.SqlParameter
         Dim dsgetItems = New DataSet
-        dsgetItems = RetDataSet(xmlDoc)
+        dsgetItems = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

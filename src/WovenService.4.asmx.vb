@@ -19,7 +19,7 @@ Partial Public Class WovenService
         Dim paramCmd As New SqlParameter
         Dim OutPut_Customer_Id As Long
         Dim ds_Det3 As New DataSet
-        ds_Det3 = RetDataSet(xmlDoc)
+        ds_Det3 = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -179,7 +179,7 @@ Partial Public Class WovenService
         Dim OutPut_Bank_Id As Long
         Dim ds_Det3 As New DataSet
 
-        ds_Det3 = RetDataSet(xmlDoc)
+        ds_Det3 = cnvtToDs(xmlDoc)
 
         Try
 
@@ -261,7 +261,7 @@ Partial Public Class WovenService
         Dim OutPut_Department_Id As Long
         Dim ds_Det3 As New DataSet
 
-        ds_Det3 = RetDataSet(xmlDoc)
+        ds_Det3 = cnvtToDs(xmlDoc)
 
         Try
 
@@ -332,7 +332,7 @@ Partial Public Class WovenService
         Dim OutPut_Trans_Id As Long
         Dim ds_Det3 As New DataSet
 
-        ds_Det3 = RetDataSet(xmlDoc)
+        ds_Det3 = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -391,7 +391,7 @@ Partial Public Class WovenService
         Dim OutPut_Driver_ID As Long
         Dim ds_Det3 As New DataSet
 
-        ds_Det3 = RetDataSet(xmlDoc)
+        ds_Det3 = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -448,7 +448,7 @@ Partial Public Class WovenService
         Dim paramCmd As New SqlParameter
         Dim OutPut_Event_Id As Long
         Dim ds_Dtl_Cust As New DataSet
-        ds_Dtl_Cust = RetDataSet(xmlDoc)
+        ds_Dtl_Cust = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

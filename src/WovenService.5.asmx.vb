@@ -33,7 +33,7 @@ Partial Public Class WovenService
         Dim cmdCompanyBranchSave As SqlCommand
         Dim sp As New SqlParameter()
         Dim ds As New DataSet()
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             Call MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
@@ -111,7 +111,7 @@ Partial Public Class WovenService
         Dim cmdCompanyBranchSave As SqlCommand
         Dim sp As New SqlParameter()
         Dim ds As New DataSet()
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             Call MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
@@ -205,7 +205,7 @@ Partial Public Class WovenService
         Dim sp As New SqlParameter()
         Dim ds As New DataSet()
 
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             Call MakeConnect()
             sqlTran = SqlCon.BeginTransaction()

@@ -84,7 +84,7 @@ Partial Public Class WovenService
         Dim SqlCmd As SqlCommand
         Dim SqlParam As New SqlParameter
         Dim DS As New DataSet
-        DS = RetDataSet(xmlDoc)
+        DS = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -180,7 +180,7 @@ Partial Public Class WovenService
         Dim SqlCmd As SqlCommand
         Dim SqlParam As New SqlParameter
         Dim DS As New DataSet
-        DS = RetDataSet(xmlDoc)
+        DS = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction

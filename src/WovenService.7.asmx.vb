@@ -30,7 +30,7 @@ Partial Public Class WovenService
         Dim ErrMsg, Details_Id As String
 
         Dim ChellanId As Long
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()

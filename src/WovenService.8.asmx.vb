@@ -24,7 +24,7 @@ Partial Public Class WovenService
         Dim Id As Long
         Dim AcId As Long
         Dim param As New SqlClient.SqlParameter
-        dsDataSet = RetDataSet(xmlDoc)
+        dsDataSet = cnvtToDs(xmlDoc)
         Try
             Call MakeConnect()
             sqlTran = SqlCon.BeginTransaction()

@@ -24,7 +24,7 @@ Partial Public Class WovenService
         Dim lHeader As Long
         Dim SalesId As Long
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction()

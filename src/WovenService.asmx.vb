@@ -205,7 +205,7 @@ Partial Public Class WovenService
         Dim SqlCmd As SqlCommand
         Dim param As New SqlParameter
         Dim ContractDs As New DataSet, i, ContractId As Long
-        ContractDs = RetDataSet(xmlDoc)
+        ContractDs = cnvtToDs(xmlDoc)
         Try
 
             MakeConnect()
@@ -621,6 +621,21 @@ Partial Public Class WovenService
     End Function
 #End Region
 
+
+#Region "Decimal Parameters"
+    Public Function GET_DecimalParameters(ByVal ParameterName As String) As String
+        Dim SqlCmd As New SqlCommand
+        MakeConnect()
+        With SqlCmd
+            .Connection = SqlCon
+            .CommandText = "Select Parameter_Value From TBS_PARAMETERS Where Parameter_Name = @Parameter_Name"
+            .CommandType = CommandType.Text
+        End With
+        SqlCmd.Parameters.AddWithValue("@Parameter_Name", ParameterName)
+        GET_DecimalParameters = SqlCmd.ExecuteScalar()
+        DisposeConnect()
+    End Function
+#End Region
 
 #Region "Get Xmldoc from Dataset"
     Function GetXMLDoc(ByVal AdoDs As DataSet) As XmlDocument

@@ -22,7 +22,7 @@ Partial Public Class WovenService
         Dim dsTemp As New DataSet
         Dim drow As DataRow
 
-        dsTemp = RetDataSet(xmlDoc)
+        dsTemp = cnvtToDs(xmlDoc)
         '-----------Transaction should begin here
         Try
             MakeConnect()

@@ -17,7 +17,7 @@ Partial Public Class WovenService
     <WebMethod(Description:="DC Return Save")> _
     Public Function DCReturnSave(ByVal xmlDoc As XmlDocument) As String
         Dim ds As New DataSet
-        ds = RetDataSet(xmlDoc)
+        ds = cnvtToDs(xmlDoc)
         Dim sqlcmd As SqlCommand
         Dim sqlpara As New SqlParameter
         Dim i As Integer

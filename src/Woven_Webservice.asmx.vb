@@ -83,7 +83,7 @@ Partial Public Class WovenService
         Dim ScaleupDs As New DataSet
         Dim i As Integer
 
-        ScaleupDs = RetDataSet(xmlDoc)
+        ScaleupDs = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -256,7 +256,7 @@ Partial Public Class WovenService
         Dim ScaleupDs As New DataSet
         Dim i As Integer
 
-        ScaleupDs = RetDataSet(xmlDoc)
+        ScaleupDs = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -334,7 +334,7 @@ Partial Public Class WovenService
         Dim i As Integer
         Dim Insstr As String
 
-        ScaleupDs = RetDataSet(xmlDoc)
+        ScaleupDs = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -406,7 +406,7 @@ Partial Public Class WovenService
         Dim i As Integer
         Dim ScaleupDs As New DataSet
 
-        ScaleupDs = RetDataSet(xmlDoc)
+        ScaleupDs = cnvtToDs(xmlDoc)
 
         Try
             If ScaleupDs.Tables("tbl_CustomerLog_dtl").Rows.Count = 0 Then Exit Function
@@ -456,7 +456,7 @@ Partial Public Class WovenService
         Dim i As Integer
         Dim ScaleupDs As New DataSet
 
-        ScaleupDs = RetDataSet(xmlDoc)
+        ScaleupDs = cnvtToDs(xmlDoc)
 
         Try
             If ScaleupDs.Tables("tbl_BranchLog_dtl").Rows.Count = 0 Then Exit Function

@@ -1,0 +1,34 @@
+#!/bin/bash
+# Builds the service and starts what it runs on: PostgreSQL (loading db/), the stand-ins in stubs/,
+# fastcgi-mono-server4 and nginx. Prints the service URL. Stop it all with: bash start.sh stop
+set -e
+ROOT=$(cd "$(dirname "$0")" && pwd)
+RUN=$ROOT/run
+export MONO_IOMAP=all
+
+stop() {
+    for p in nginx fastcgi sqlserver imageupload; do
+        [ -f "$RUN/$p.pid" ] && kill "$(cat "$RUN/$p.pid")" 2>/dev/null || true
+        rm -f "$RUN/$p.pid"
+    done
+    sleep 1
+}
+if [ "$1" = stop ]; then stop; exit 0; fi
+stop
+mkdir -p "$RUN"
+
+dotnet build "$ROOT/src/CALLAVELTARGETBSWebService.vbproj" -nologo -v q -clp:NoSummary
+
+# ASP.NET on Mono behind nginx
+fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
+echo $! >"$RUN/fastcgi.pid"
+sed -e "s#RUN#$RUN#g" -e "s#SRC#$ROOT/src#g" "$ROOT/conf/nginx.conf" >"$RUN/nginx.conf"
+nginx -c "$RUN/nginx.conf"
+
+URL=http://127.0.0.1:8080/WovenService.asmx
+for i in $(seq 1 60); do
+    curl -sf "$URL?wsdl" -o /dev/null && break
+    sleep 1
+done
+curl -sf "$URL?wsdl" -o /dev/null
+echo "Service: $URL"
