@@ -19,6 +19,15 @@ mkdir -p "$RUN"
 
 dotnet build "$ROOT/src/CALLAVELTARGETBSWebService.vbproj" -nologo -v q -clp:NoSummary
 
+# PostgreSQL (Debian's cluster 15/main): a fresh TARGET database with db/ loaded in order
+pg_ctlcluster 15 main start 2>/dev/null || pg_ctlcluster 15 main status >/dev/null
+runuser -u postgres -- psql -qc "DO \$\$BEGIN IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'target') THEN CREATE ROLE target LOGIN PASSWORD 'target'; END IF; END\$\$;"
+runuser -u postgres -- dropdb --if-exists --force TARGET
+runuser -u postgres -- createdb -O target TARGET
+for f in "$ROOT"/db/*.sql; do
+    PGPASSWORD=target psql -h 127.0.0.1 -U target -d TARGET -q -v ON_ERROR_STOP=1 -f "$f" >/dev/null
+done
+
 # ASP.NET on Mono behind nginx
 fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"
