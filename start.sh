@@ -15,7 +15,7 @@ stop() {
 }
 if [ "$1" = stop ]; then stop; exit 0; fi
 stop
-mkdir -p "$RUN"
+mkdir -p "$RUN" /tmp/target-backup   # the second is Web.config's Default_DB_Packup_Path
 
 dotnet build "$ROOT/src/CALLAVELTARGETBSWebService.vbproj" -nologo -v q -clp:NoSummary
 
@@ -24,6 +24,9 @@ pg_ctlcluster 15 main start 2>/dev/null || pg_ctlcluster 15 main status >/dev/nu
 runuser -u postgres -- psql -qc "DO \$\$BEGIN IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'target') THEN CREATE ROLE target LOGIN PASSWORD 'target'; END IF; END\$\$;"
 runuser -u postgres -- dropdb --if-exists --force TARGET
 runuser -u postgres -- createdb -O target TARGET
+for db in BHouse OtherDB; do   # the BHouse and the other database of job A8
+    runuser -u postgres -- psql -lqt | cut -d'|' -f1 | grep -qw "$db" || runuser -u postgres -- createdb -O target "$db"
+done
 for f in "$ROOT"/db/*.sql; do
     PGPASSWORD=target psql -h 127.0.0.1 -U target -d TARGET -q -v ON_ERROR_STOP=1 -f "$f" >/dev/null
 done

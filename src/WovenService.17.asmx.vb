@@ -320,24 +320,45 @@ Partial Public Class WovenService
         Try
             DS = New DataSet
             ReturnDatasetFromQuery_FromBHouseDB = DS
+            SqlDataAdap = New SqlDataAdapter(StrQry, System.Configuration.ConfigurationSettings.AppSettings("BHouseConnectionString"))
+            SqlDataAdap.Fill(DS)
         Catch SqlExc As Exception
         End Try
     End Function
     <WebMethod()> _
     Public Function ExecuteQueryToBHouse(StrQry As String) As System.Xml.XmlDocument
         Dim XmlDoc As New XmlDocument()
-
+        DS = New DataSet
+        Try
+            SqlDataAdap = New SqlDataAdapter(StrQry, System.Configuration.ConfigurationSettings.AppSettings("BHouseConnectionString"))
+            SqlDataAdap.Fill(DS)
+            XmlDoc.LoadXml(DS.GetXml)
+        Catch ex As Exception
+        End Try
         Return XmlDoc
     End Function
 
     <WebMethod()> _
     Public Function UpdateQueryToBHouse(StrQry As String) As String
-        Return ""
+        Dim SqlCmd As New SqlCommand(StrQry, New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("BHouseConnectionString")))
+        Try
+            SqlCmd.Connection.Open()
+            UpdateQueryToBHouse = SqlCmd.ExecuteNonQuery()
+            SqlCmd.Connection.Close()
+        Catch ex As Exception
+            SqlCmd.Connection.Close()
+            Return ex.Message
+        End Try
     End Function
     <WebMethod(EnableSession:=True)> _
     Public Function ReturnDatasetFromQuery_FromOtherDB(StrQry As String) As System.Data.DataSet
         DS = New DataSet
         ReturnDatasetFromQuery_FromOtherDB = DS
+        Try
+            SqlDataAdap = New SqlDataAdapter(StrQry, System.Configuration.ConfigurationSettings.AppSettings("OtherDBConnectionString"))
+            SqlDataAdap.Fill(DS)
+        Catch ex As Exception
+        End Try
     End Function
 
     <WebMethod(Description:="AccesImport")> _

@@ -119,9 +119,11 @@ Partial Public Class WovenService
 
         Catch ex As Exception
             DisposeConnect()
+            Parameters = Nothing
             Return (ex.Message)
         End Try
         DisposeConnect()
+        Parameters = Nothing
         Return ""
     End Function
 #End Region
@@ -164,10 +166,12 @@ Partial Public Class WovenService
 
         Catch ex As Exception
             DisposeConnect()
+            Parameters = Nothing
             Return "Error: " & ex.Message
         End Try
         DisposeConnect()
-        Return Parameters(0).Value.ToString
+        ExecuteProcedure = Parameters(0).Value.ToString
+        Parameters = Nothing
     End Function
 #End Region
 
@@ -290,9 +294,11 @@ Partial Public Class WovenService
 
         Catch ex As Exception
             DisposeConnect()
+            Parameters = Nothing
             Return (ex.Message)
         End Try
         DisposeConnect()
+        Parameters = Nothing
         Return ""
     End Function
 #End Region
@@ -350,6 +356,7 @@ Partial Public Class WovenService
             DisposeConnect()
             Dim xmldoc As New XmlDocument
             xmldoc = GetXMLDoc(DS)
+            Parameters = Nothing
             Return xmldoc
         Catch ex As Exception
 
@@ -363,6 +370,7 @@ Partial Public Class WovenService
                 DS.Tables.Add(Dt)
                 Dim xmldoc As New XmlDocument
                 xmldoc = GetXMLDoc(DS)
+                Parameters = Nothing
                 Return xmldoc
             Catch ex1 As Exception
 
