@@ -31,6 +31,11 @@ for f in "$ROOT"/db/*.sql; do
     PGPASSWORD=target psql -h 127.0.0.1 -U target -d TARGET -q -v ON_ERROR_STOP=1 -f "$f" >/dev/null
 done
 
+# Product image stand-in (stubs/ImageUpload): stores the photos ProductDetailsSave posts, under run/images/<id>
+dotnet build "$ROOT/stubs/ImageUpload/ImageUpload.vbproj" -nologo -v q -clp:NoSummary
+dotnet "$ROOT/stubs/ImageUpload/bin/Debug/net10.0/ImageUpload.dll" "$RUN/images" >"$RUN/imageupload.log" 2>&1 &
+echo $! >"$RUN/imageupload.pid"
+
 # ASP.NET on Mono behind nginx
 fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000 >"$RUN/fastcgi.log" 2>&1 &
 echo $! >"$RUN/fastcgi.pid"
