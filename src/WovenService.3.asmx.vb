@@ -130,7 +130,7 @@ Partial Public Class WovenService
                     Param = SqlCmd.Parameters.Add("@Optype", Trim(CType(.Item("Optype"), String)))
                     SqlCmd.ExecuteNonQuery()
                     If Trim(CType(.Item("OpType"), String)) = "New" Then
-                        ReturnValue = Param.Value
+                        ReturnValue = Val(.Item("SalesBillId"))
                     Else
                         ReturnValue = Val(.Item("SalesBillId"))
                     End If
@@ -181,7 +181,7 @@ Partial Public Class WovenService
                     Param = SqlCmd.Parameters.Add("@Optype", Trim(CType(.Item("Optype"), String)))
                     SqlCmd.ExecuteNonQuery()
                     If Trim(CType(.Item("OpType"), String)) = "New" Then
-                        ReturnValue = Param.Value
+                        ReturnValue = Val(.Item("SalesBillId"))
                     Else
                         ReturnValue = Val(.Item("SalesBillId"))
                     End If
