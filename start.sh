@@ -31,6 +31,13 @@ for f in "$ROOT"/db/*.sql; do
     PGPASSWORD=target psql -h 127.0.0.1 -U target -d TARGET -q -v ON_ERROR_STOP=1 -f "$f" >/dev/null
 done
 
+# SQL Server stand-in (stubs/SqlServer): TDS on 127.0.0.1:1433, the work done by PostgreSQL
+dotnet build "$ROOT/stubs/SqlServer/SqlServer.vbproj" -nologo -v q -clp:NoSummary
+dotnet "$ROOT/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" >"$RUN/sqlserver.log" 2>&1 &
+echo $! >"$RUN/sqlserver.pid"
+for i in $(seq 1 50); do (echo >/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
+(echo >/dev/tcp/127.0.0.1/1433) 2>/dev/null
+
 # Product image stand-in (stubs/ImageUpload): stores the photos ProductDetailsSave posts, under run/images/<id>
 dotnet build "$ROOT/stubs/ImageUpload/ImageUpload.vbproj" -nologo -v q -clp:NoSummary
 dotnet "$ROOT/stubs/ImageUpload/bin/Debug/net10.0/ImageUpload.dll" "$RUN/images" >"$RUN/imageupload.log" 2>&1 &
