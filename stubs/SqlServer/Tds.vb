@@ -538,11 +538,14 @@ Public Module Tokens
         Next
     End Sub
 
+    ''' <summary>A ROW, built whole first so that a value that can't be converted leaves no half token.</summary>
     Public Sub Row(w As Sink, columns As IList(Of TdsColumn), values As Object())
-        w.U8(&HD1)
+        Dim b As New ByteBuf()
+        b.U8(&HD1)
         For i = 0 To columns.Count - 1
-            columns(i).Type.WriteValue(w, values(i))
+            columns(i).Type.WriteValue(b, values(i))
         Next
+        w.Bytes(b.Buf.ToArray())
     End Sub
 
     Public Sub ReturnStatus(w As Sink, value As Integer)
@@ -550,9 +553,11 @@ Public Module Tokens
     End Sub
 
     Public Sub ReturnValue(w As Sink, ordinal As Integer, name As String, type As TypeInfo, value As Object)
-        w.U8(&HAC) : w.U16(ordinal) : w.BVarchar(name) : w.U8(1) : w.I32(0) : w.U16(&H1)
-        type.Write(w)
-        type.WriteValue(w, value)
+        Dim b As New ByteBuf()
+        b.U8(&HAC) : b.U16(ordinal) : b.BVarchar(name) : b.U8(1) : b.I32(0) : b.U16(&H1)
+        type.Write(b)
+        type.WriteValue(b, value)
+        w.Bytes(b.Buf.ToArray())
     End Sub
 End Module
 
