@@ -64,6 +64,7 @@ BEGIN
             Created_By, Created_Date)
         RETURNING TBS_CUSTOMER_MST.Customer_Id INTO Customer_Id;
     ELSIF Optype = 'Delete' THEN
+        DELETE FROM TBS_OPEN_DTL o WHERE o.CustomerId = USP_CUSTOMER_SAVE.Customer_Id;
         DELETE FROM TBS_CUSTOMER_MST t WHERE t.Customer_Id = USP_CUSTOMER_SAVE.Customer_Id;
     ELSE
         UPDATE TBS_CUSTOMER_MST t SET Customer_Name = USP_CUSTOMER_SAVE.Customer_Name,

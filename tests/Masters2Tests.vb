@@ -64,7 +64,7 @@ Public Class Masters2Tests
         "OtherDes=|OpType=New"
 
     <Fact>
-    Public Sub CustomerSaveStoresTheCustomerWithItsOpeningBillsOnlyWhenTotAmtIsNotZero()
+    Public Sub CustomerSaveStoresItsOpeningBillsOnlyWhenTotAmtIsNotZeroAndDeleteRemovesBoth()
         Dim t = Tag()
         Dim id = Soap.Text("CustomerSave", "xmlDoc", Doc("TBS_CUSTOMER_MST", Cells(Customer, "Customer_Name=" & t),
             "TBS_OPEN_DTL", Cells(OpenBill), "TBS_OPEN_DTL", Cells(OpenBill, "BillNo=OB-2|Amount=500.25")), "TotAmt", 1500.25)
@@ -84,6 +84,11 @@ Public Class Masters2Tests
         Assert.Equal("edited " & t, Soap.Col(stored, "Customer_Name"))
         Assert.Equal("2", Soap.Col(stored, "Modify_By"))
         Assert.Equal(2, Soap.Query("select * from TBS_OPEN_DTL where CustomerId = " & id).Count)
+
+        Assert.Equal(id, Soap.Text("CustomerSave", "xmlDoc", Doc("TBS_CUSTOMER_MST", Cells(Customer, "Customer_Id=" & id & "|OpType=Delete")),
+            "TotAmt", 0))
+        Assert.Null(Row("select * from TBS_CUSTOMER_MST where Customer_Id = " & id))
+        Assert.Empty(Soap.Query("select * from TBS_OPEN_DTL where CustomerId = " & id))
     End Sub
 
     <Fact>
