@@ -1059,13 +1059,12 @@ BEGIN
         VALUES (Branch_Id, Customer_Id, DRR_No, DRR_Date, DC_ID, Remarks, Created_by, Created_on, Modified_by,
         Modified_on, Fiscal_Year, Company_Id, WareHouse_Id)
         RETURNING TBS_Delivery_Chellan_Ret_Header.DCReturn_Id INTO DCReturn_Id;
+    ELSIF OpType = 'Delete' THEN
+        DELETE FROM TBS_Delivery_Chellan_Ret_Detail d WHERE d.DCReturn_Id = USP_Delivery_Chellan_Ret_Header_Save.DCReturn_Id;
+        UPDATE TblSerialNoHdr s SET DCReturnId = NULL WHERE s.DCReturnId = USP_Delivery_Chellan_Ret_Header_Save.DCReturn_Id;
+        DELETE FROM TBS_Delivery_Chellan_Ret_Header h WHERE h.DCReturn_Id = USP_Delivery_Chellan_Ret_Header_Save.DCReturn_Id;
     ELSE
-        IF OpType = 'Delete' THEN
-            DELETE FROM TBS_Delivery_Chellan_Ret_Detail d WHERE d.DCReturn_Id = USP_Delivery_Chellan_Ret_Header_Save.DCReturn_Id;
-            UPDATE TblSerialNoHdr s SET DCReturnId = NULL WHERE s.DCReturnId = USP_Delivery_Chellan_Ret_Header_Save.DCReturn_Id;
-            DELETE FROM TBS_Delivery_Chellan_Ret_Header h WHERE h.DCReturn_Id = USP_Delivery_Chellan_Ret_Header_Save.DCReturn_Id;
-        ELSE
-            UPDATE TBS_Delivery_Chellan_Ret_Header h SET Branch_Id = USP_Delivery_Chellan_Ret_Header_Save.Branch_Id,
+        UPDATE TBS_Delivery_Chellan_Ret_Header h SET Branch_Id = USP_Delivery_Chellan_Ret_Header_Save.Branch_Id,
             Customer_Id = USP_Delivery_Chellan_Ret_Header_Save.Customer_Id,
             DRR_No = USP_Delivery_Chellan_Ret_Header_Save.DRR_No,
             DRR_Date = USP_Delivery_Chellan_Ret_Header_Save.DRR_Date,
@@ -1076,8 +1075,7 @@ BEGIN
             Fiscal_Year = USP_Delivery_Chellan_Ret_Header_Save.Fiscal_Year,
             Company_Id = USP_Delivery_Chellan_Ret_Header_Save.Company_Id,
             WareHouse_Id = USP_Delivery_Chellan_Ret_Header_Save.WareHouse_Id
-            WHERE h.DCReturn_Id = USP_Delivery_Chellan_Ret_Header_Save.DCReturn_Id;
-        END IF;
+        WHERE h.DCReturn_Id = USP_Delivery_Chellan_Ret_Header_Save.DCReturn_Id;
     END IF;
 END $$;
 
