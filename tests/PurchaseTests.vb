@@ -19,6 +19,10 @@ Public Class PurchaseTests
         Return Soap.Query(sql).SingleOrDefault()
     End Function
 
+    Private Shared Function Num(row As XElement, name As String) As Decimal
+        Return Decimal.Parse(Soap.Col(row, name), Globalization.CultureInfo.InvariantCulture)
+    End Function
+
     Private Shared Function Tag() As String
         Return Guid.NewGuid().ToString("N").Substring(0, 10)
     End Function
@@ -68,14 +72,14 @@ Public Class PurchaseTests
         Assert.True(CInt(id) > 0, id)
         Dim head = Row("select * from TBS_PO_Header where PO_Id = " & id)
         Assert.Equal(t, Soap.Col(head, "Remarks"))
-        Assert.Equal("100.46", Soap.Col(head, "Net_Amount"))
-        Assert.Equal("25.11", Soap.Col(Row("select * from TBS_PO_Detail where PO_Id = " & id), "Rate"))
+        Assert.Equal(100.46D, Num(head, "Net_Amount"))
+        Assert.Equal(25.11D, Num(Row("select * from TBS_PO_Detail where PO_Id = " & id), "Rate"))
 
         Assert.Equal(id, Soap.Text("POSave", "xmlDoc", Soap.Doc("TBS_PO_Header", Cells(PoHeader, Stamp,
             "Remarks=edited " & t & "|PO_Id=" & id & "|OpType=Edit|Modified_by=2|Modified_on=01/06/2026"),
             "TBS_PO_Detail", Cells(PoDetail, "Order_Quantity=6|OpType=Edit"))))
         Assert.Equal("edited " & t, Soap.Col(Row("select * from TBS_PO_Header where PO_Id = " & id), "Remarks"))
-        Assert.Equal("6.000", Soap.Col(Row("select * from TBS_PO_Detail where PO_Id = " & id), "Order_Quantity"))
+        Assert.Equal(6D, Num(Row("select * from TBS_PO_Detail where PO_Id = " & id), "Order_Quantity"))
 
         Assert.Null(Soap.Text("PODelete", "PO_Id", id))
         Assert.Empty(Soap.Query("select PO_Id from TBS_PO_Header where PO_Id = " & id))
@@ -89,8 +93,8 @@ Public Class PurchaseTests
             "TBS_PURCHASE_RECEIPT_DETAIL", Cells(GrnDetail),
             "TblSerialNoHdr", Cells(Serial, "SerialNo=A" & t), "TblSerialNoHdr", Cells(Serial, "SerialNo=B" & t)), "DeleteNos", "")
         Assert.True(CInt(id) > 0, id)
-        Assert.Equal("50.56", Soap.Col(Row("select * from TBS_PURCHASE_RECEIPT_HEADER where PO_Receipt_Id = " & id), "Net_Amount"))
-        Assert.Equal("2.000", Soap.Col(Row("select * from TBS_PURCHASE_RECEIPT_DETAIL where PO_Receipt_Id = " & id), "Received_Quantity"))
+        Assert.Equal(50.56D, Num(Row("select * from TBS_PURCHASE_RECEIPT_HEADER where PO_Receipt_Id = " & id), "Net_Amount"))
+        Assert.Equal(2D, Num(Row("select * from TBS_PURCHASE_RECEIPT_DETAIL where PO_Receipt_Id = " & id), "Received_Quantity"))
         Dim serials = Soap.Query("select * from TblSerialNoHdr where GRNId = " & id & " order by SerialNo")
         Assert.Equal({"A" & t, "B" & t}, serials.Select(Function(s) Soap.Col(s, "SerialNo")))
         Assert.All(serials, Sub(s) Assert.Equal({"2", "1", "1", "G"}, {Soap.Col(s, "WareHouseId"), Soap.Col(s, "BranchId"), Soap.Col(s, "CompanyId"), Soap.Col(s, "Type")}))
@@ -103,7 +107,7 @@ Public Class PurchaseTests
             "TblSerialNoHdr", Cells(Serial, "SerialId=" & keep & "|SerialNo=A2" & t),
             "TblSerialNoHdr", Cells(Serial, "SerialNo=C" & t)), "DeleteNos", keep))
         Assert.Equal("edited " & t, Soap.Col(Row("select * from TBS_PURCHASE_RECEIPT_HEADER where PO_Receipt_Id = " & id), "Remarks"))
-        Assert.Equal("3.000", Soap.Col(Row("select * from TBS_PURCHASE_RECEIPT_DETAIL where PO_Receipt_Id = " & id), "Received_Quantity"))
+        Assert.Equal(3D, Num(Row("select * from TBS_PURCHASE_RECEIPT_DETAIL where PO_Receipt_Id = " & id), "Received_Quantity"))
         serials = Soap.Query("select * from TblSerialNoHdr where GRNId = " & id & " order by SerialNo")
         Assert.Equal({"A2" & t, "C" & t}, serials.Select(Function(s) Soap.Col(s, "SerialNo")))
         Assert.Equal(keep, Soap.Col(serials(0), "SerialId"))
@@ -134,14 +138,14 @@ Public Class PurchaseTests
         Dim id = Soap.Text("BillPaymentSave", "xmlDoc", Soap.Doc("TBS_Bill_Payment_Header", Cells(BillHeader, Stamp, "Remarks=" & t),
             "TBS_Bill_Payment_Detail", Cells(BillDetail)))
         Assert.True(CLng(id) > 0, id)
-        Assert.Equal("75.00", Soap.Col(Row("select * from TBS_Bill_Payment_Header where Bill_Payment_Id = " & id), "Bill_Payment_Amount"))
+        Assert.Equal(75D, Num(Row("select * from TBS_Bill_Payment_Header where Bill_Payment_Id = " & id), "Bill_Payment_Amount"))
         Assert.Equal("GRN", Soap.Col(Row("select * from TBS_Bill_Payment_Detail where Bill_Payment_Id = " & id), "VoucherType"))
 
         Assert.Equal(id, Soap.Text("BillPaymentSave", "xmlDoc", Soap.Doc("TBS_Bill_Payment_Header",
             Cells(BillHeader, Stamp, "Remarks=" & t & "|Bill_Payment_Amount=80|Bill_Payment_Id=" & id & "|OpType=Edit"),
             "TBS_Bill_Payment_Detail", Cells(BillDetail, "Bill_Amount_Paid=80|OpType=Edit"))))
-        Assert.Equal("80.00", Soap.Col(Row("select * from TBS_Bill_Payment_Header where Bill_Payment_Id = " & id), "Bill_Payment_Amount"))
-        Assert.Equal("80.00", Soap.Col(Row("select * from TBS_Bill_Payment_Detail where Bill_Payment_Id = " & id), "Bill_Amount_Paid"))
+        Assert.Equal(80D, Num(Row("select * from TBS_Bill_Payment_Header where Bill_Payment_Id = " & id), "Bill_Payment_Amount"))
+        Assert.Equal(80D, Num(Row("select * from TBS_Bill_Payment_Detail where Bill_Payment_Id = " & id), "Bill_Amount_Paid"))
 
         Assert.Null(Soap.Text("BillPaymentDelete", "Bill_Payment_Id", id))
         Assert.Empty(Soap.Query("select Bill_Payment_Id from TBS_Bill_Payment_Header where Bill_Payment_Id = " & id))
@@ -154,7 +158,7 @@ Public Class PurchaseTests
         Dim id = Soap.Text("DebitNoteSave", "xmlDoc", Soap.Doc("TBS_Debit_Note_Header", Cells(DebitHeader, Stamp, "Remarks=" & t),
             "TBS_Debit_Note_Detail", Cells("PO_Receipt_Id=9|Narration=short|Debit_Note_Amount=12.345|OpType=New")))
         Assert.True(CLng(id) > 0, id)
-        Assert.Equal("12.35", Soap.Col(Row("select * from TBS_Debit_Note_Detail where Debit_Note_Id = " & id), "Debit_Note_Amount"))
+        Assert.Equal(12.35D, Num(Row("select * from TBS_Debit_Note_Detail where Debit_Note_Id = " & id), "Debit_Note_Amount"))
 
         Assert.Equal(id, Soap.Text("DebitNoteSave", "xmlDoc", Soap.Doc("TBS_Debit_Note_Header",
             Cells(DebitHeader, Stamp, "Remarks=edited " & t & "|Approve=Y|Debit_Note_Id=" & id & "|OpType=Edit"),
@@ -173,7 +177,7 @@ Public Class PurchaseTests
         Dim id = Soap.Text("PaymentReceiptSave", "xmlDoc", Soap.Doc("TBS_PAYMENT_RECEIPT_HEADER", Cells(ReceiptHeader, Stamp, "Remarks=" & t),
             "TBS_PAYMENT_RECEIPT_DETAIL", Cells(ReceiptDetail)))
         Assert.True(CLng(id) > 0, id)
-        Assert.Equal("120.00", Soap.Col(Row("select * from TBS_PAYMENT_RECEIPT_HEADER where Payment_Receipt_Id = " & id), "Payment_Receipt_Amount"))
+        Assert.Equal(120D, Num(Row("select * from TBS_PAYMENT_RECEIPT_HEADER where Payment_Receipt_Id = " & id), "Payment_Receipt_Amount"))
         Assert.Equal("S-8", Soap.Col(Row("select * from TBS_PAYMENT_RECEIPT_DETAIL where Payment_Receipt_Id = " & id), "RefBillNo"))
 
         Assert.Equal(id, Soap.Text("PaymentReceiptSave", "xmlDoc", Soap.Doc("TBS_PAYMENT_RECEIPT_HEADER",
@@ -192,7 +196,7 @@ Public Class PurchaseTests
         Dim id = Soap.Text("CreditNoteSave", "xmlDoc", Soap.Doc("TBS_CREDIT_NOTE_HEADER", Cells(CreditHeader, Stamp, "Remarks=" & t),
             "TBS_CREDIT_NOTE_DETAIL", Cells("Sales_Bill_Id=8|Narration=damaged|Credit_Note_Amount=9.999|OpType=New")))
         Assert.True(CLng(id) > 0, id)
-        Assert.Equal("10.00", Soap.Col(Row("select * from TBS_CREDIT_NOTE_DETAIL where Credit_Note_Id = " & id), "Credit_Note_Amount"))
+        Assert.Equal(10D, Num(Row("select * from TBS_CREDIT_NOTE_DETAIL where Credit_Note_Id = " & id), "Credit_Note_Amount"))
 
         Assert.Equal(id, Soap.Text("CreditNoteSave", "xmlDoc", Soap.Doc("TBS_CREDIT_NOTE_HEADER",
             Cells(CreditHeader, Stamp, "Remarks=edited " & t & "|Credit_Note_Id=" & id & "|OpType=Edit"),
