@@ -421,6 +421,7 @@ Partial Public Class WovenService
                 Drow("Message") = ex.Message
                 Dt.Rows.Add(Drow)
                 ResultDs.Tables.Add(Dt)
+                Parameters = Nothing
                 Return ResultDs
             Catch ex1 As Exception
 
@@ -472,6 +473,7 @@ Partial Public Class WovenService
                 Drow("Message") = ex.Message
                 Dt.Rows.Add(Drow)
                 ResultDs.Tables.Add(Dt)
+                Parameters = Nothing
                 Dim xmldoc As New XmlDocument
                 xmldoc = GetXMLDoc(ResultDs)
                 Return xmldoc
@@ -524,6 +526,7 @@ Partial Public Class WovenService
                 Drow("Message") = ex.Message
                 Dt.Rows.Add(Drow)
                 ResultDs.Tables.Add(Dt)
+                Parameters = Nothing
                 Return ResultDs
             Catch ex1 As Exception
 

@@ -15,7 +15,7 @@ Public Module Soap
     Private ReadOnly Http As New HttpClient()
 
     ' Arguments come in name/value pairs. A value is sent as the client's proxy sends it: XElement
-    ' (an XmlDocument argument) as XML, DataSet as schema plus diffgram, Byte() as base64, XML given
+    ' (an XmlDocument argument) as XML without indentation (the service would read whitespace as columns), DataSet as schema plus diffgram, Byte() as base64, XML given
     ' as Raw(...) as it is, anything else as text.
     Public Function [Call](method As String, ParamArray args() As Object) As XElement
         Dim body As New StringBuilder()
@@ -49,7 +49,7 @@ Public Module Soap
     End Class
 
     Private Function Encode(value As Object) As String
-        If TypeOf value Is XElement Then Return value.ToString()
+        If TypeOf value Is XElement Then Return CType(value, XElement).ToString(SaveOptions.DisableFormatting)
         If TypeOf value Is Raw Then Return CType(value, Raw).Xml
         If TypeOf value Is Byte() Then Return Convert.ToBase64String(value)
         If TypeOf value Is DataSet Then
@@ -57,7 +57,8 @@ Public Module Soap
             Dim schema As New StringWriter(), diffgram As New StringWriter()
             ds.WriteXmlSchema(schema)
             ds.WriteXml(diffgram, XmlWriteMode.DiffGram)
-            Return XElement.Parse(schema.ToString()).ToString() & diffgram.ToString()
+            ' The data is in no namespace, as the schema says, not in the method's.
+            Return XElement.Parse(schema.ToString()).ToString() & diffgram.ToString().Replace("<" & ds.DataSetName & ">", "<" & ds.DataSetName & " xmlns="""">")
         End If
         If TypeOf value Is Boolean Then Return If(value, "true", "false")
         Return System.Security.SecurityElement.Escape(Convert.ToString(value, CultureInfo.InvariantCulture))
