@@ -132,7 +132,7 @@ Public Class SalesTests
     End Sub
 
     <Fact>
-    Public Sub ProformaInvoiceSaveStoresTheInvoiceAndProformaDeleteRemovesIt()
+    Public Sub ProformaInvoiceSaveStoresTheInvoiceAnEditKeepsItsIdAndProformaDeleteRemovesIt()
         Dim id = Save("ProformaInvoiceSave", Row("TBS_ProformaInvoice_Header", PiHdr, "OpType", "New", "LpoNo", "LPO-9", "LpoDate", "12/14/2026"),
             Row("TBS_ProformaInvoice_Detail", PiDtl, "OpType", "New", "Rate", 12.5, "RefDC_No", "DC-1"), Row("TBS_ProformaInvoice_OtherCharges", Other, "OpType", "New", "LedgerId", 9))
         Assert.True(CInt(id) > 0, id)
@@ -142,6 +142,8 @@ Public Class SalesTests
         Assert.Equal(12.5D, Num(One("TBS_ProformaInvoice_Detail", "Quotation_Id", id), "Rate"))
         Assert.Single(Rows("TBS_ProformaInvoice_OtherCharges", "Quotation_Id", id))
 
+        Assert.Equal(id, Save("ProformaInvoiceSave", Row("TBS_ProformaInvoice_Header", PiHdr, "OpType", "Edit", "Quotation_Id", id, "LpoNo", "LPO-10")))
+        Assert.Equal("LPO-10", Stored("TBS_ProformaInvoice_Header", "Quotation_Id", id, "LpoNo"))
         Assert.Null(Soap.Text("ProformaDelete", "Quotation_Id", id))
         Assert.Empty(Rows("TBS_ProformaInvoice_Header", "Quotation_Id", id))
         Assert.Empty(Rows("TBS_ProformaInvoice_Detail", "Quotation_Id", id))
@@ -193,7 +195,7 @@ Public Class SalesTests
     End Sub
 
     <Fact>
-    Public Sub DeliveryChellanSaveMarksItsSerialsCancellationMarksItAndDeleteRemovesItReleasingThem()
+    Public Sub DeliveryChellanSaveMarksItsSerialsEditKeepsTheIdCancellationMarksItAndDeleteReleasesThem()
         Dim s = NewSerial()
         Dim id = Save("DeliveryChellanSave", Row("TBS_Delivery_Chellan_Header", DcHdr, "OpType", "New", "Delivery_Chellan_Date", "12/15/2026", "DeliveryNote", "fragile"),
             Row("TBS_Delivery_Chellan_Detail", DcDtl, "OpType", "New", "Quantity", "6", "PHSNCode", "8471"),
@@ -205,6 +207,8 @@ Public Class SalesTests
         Assert.Equal(id, Soap.Col(Serial(s), "DCId"))
         Assert.Equal("Y", Soap.Col(Serial(s), "DCRaised"))
 
+        Assert.Equal(id, Save("DeliveryChellanSave", Row("TBS_Delivery_Chellan_Header", DcHdr, "OpType", "Edit", "Delivery_Chellan_Id", id, "DeliveryNote", "upright")))
+        Assert.Equal("upright", Stored("TBS_Delivery_Chellan_Header", "Delivery_Chellan_Id", id, "DeliveryNote"))
         Assert.Null(Soap.Text("DeliveryChellanCancellation", "DeliveryChellanId", id, "DCCancellation", "customer refused"))
         Assert.Equal("customer refused", Stored("TBS_Delivery_Chellan_Header", "Delivery_Chellan_Id", id, "Cancellation"))
 
@@ -238,7 +242,7 @@ Public Class SalesTests
     End Sub
 
     <Fact>
-    Public Sub ItemReturnFromCustStoresItsPartsAndOpTypeDeleteRemovesThemReleasingTheSerials()
+    Public Sub ItemReturnFromCustStoresItsPartsEditKeepsTheIdAndOpTypeDeleteReleasesTheSerials()
         Dim s = NewSerial()
         Dim id = Save("ItemReturnFromCust", Row("TBS_Item_RetFromCus_Header", IrHdr, "OpType", "New", "Duty_Amt", "4.5", "CNType", "R"),
             Row("TTBS_Item_RetFromCus_Detail", IrDtl, "OpType", "New", "ActRet_Qty", "2"),
@@ -251,6 +255,8 @@ Public Class SalesTests
         Assert.Equal("SB-7", Stored("tbl_Item_return_customer_BillRef", "Return_id", id, "Sales_Bill_No"))
         Assert.Equal(id, Soap.Col(Serial(s), "Return_Id"))
 
+        Assert.Equal(id, Save("ItemReturnFromCust", Row("TBS_Item_RetFromCus_Header", IrHdr, "OpType", "Edit", "Return_Id", id, "CNType", "S")))
+        Assert.Equal("S", Stored("TBS_Item_RetFromCus_Header", "Return_Id", id, "CNType"))
         Assert.Equal(id, Save("ItemReturnFromCust", Row("TBS_Item_RetFromCus_Header", IrHdr, "OpType", "Delete", "Return_Id", id)))
         Assert.Empty(Rows("TBS_Item_RetFromCus_Header", "Return_Id", id))
         Assert.Empty(Rows("TTBS_Item_RetFromCus_Detail", "Return_id", id))
@@ -258,7 +264,7 @@ Public Class SalesTests
     End Sub
 
     <Fact>
-    Public Sub BranchTransferSaveMarksItsSerialsAndBranchTranferDeleteReleasesThem()
+    Public Sub BranchTransferSaveMarksItsSerialsEditKeepsTheIdAndBranchTranferDeleteReleasesThem()
         Dim s = NewSerial()
         Dim id = Save("BranchTransferSave", Row("TBS_Branch_Trans_Header", BtHdr, "OpType", "New", "ToBranch_Id", "2", "Mtr_Date", "12/15/2026"),
             Row("TBS_Brach_Trans_Detail", BtDtl, "OpType", "New", "Transfer_Qty", "5"), SerialRow(s))
@@ -268,6 +274,8 @@ Public Class SalesTests
         Assert.Equal(id, Soap.Col(Serial(s), "TransferId"))
         Assert.Equal("Y", Soap.Col(Serial(s), "Transfered"))
 
+        Assert.Equal(id, Save("BranchTransferSave", Row("TBS_Branch_Trans_Header", BtHdr, "OpType", "Edit", "Return_Id", id, "ToBranch_Id", "4")))
+        Assert.Equal("4", Stored("TBS_Branch_Trans_Header", "Return_Id", id, "ToBranch_Id"))
         Assert.Null(Soap.Text("BranchTranferDelete", "Return_Id", id, "Serial_Id", s))
         Assert.Empty(Rows("TBS_Branch_Trans_Header", "Return_Id", id))
         Assert.Empty(Rows("TBS_Brach_Trans_Detail", "Return_Id", id))
@@ -275,7 +283,7 @@ Public Class SalesTests
     End Sub
 
     <Fact>
-    Public Sub MaterialTransferReceiptSaveMarksItsSerialsAndItsDeleteReleasesThem()
+    Public Sub MaterialTransferReceiptSaveMarksItsSerialsEditKeepsTheIdAndItsDeleteReleasesThem()
         Dim s = NewSerial(), transfer = Unique().ToString()
         Dim id = Save("MaterialTransferReceiptSave", Row("TBS_Material_TransRec_Header", MtHdr, "OpType", "New", "Return_Id", transfer, "FromBranch_Id", "3"),
             Row("TBS_Material_TransRec_Detail", MtDtl, "OpType", "New", "ReceiveQty", "4", "QtyMisMatch", "N"), SerialRow(s))
@@ -284,6 +292,8 @@ Public Class SalesTests
         Assert.Equal(4D, Num(One("TBS_Material_TransRec_Detail", "Mt_Return_Id", id), "ReceiveQty"))
         Assert.Equal(id, Soap.Col(Serial(s), "Mt_Return_Id"))
 
+        Assert.Equal(id, Save("MaterialTransferReceiptSave", Row("TBS_Material_TransRec_Header", MtHdr, "OpType", "Edit", "Mt_Return_Id", id, "Return_Id", transfer, "Remarks", "short")))
+        Assert.Equal("short", Stored("TBS_Material_TransRec_Header", "Mt_Return_Id", id, "Remarks"))
         Assert.Null(Soap.Text("USP_MaterialTransRec_Delete", "Mt_Return_Id", id, "Return_Id", transfer))
         Assert.Empty(Rows("TBS_Material_TransRec_Header", "Mt_Return_Id", id))
         Assert.Empty(Rows("TBS_Material_TransRec_Detail", "Mt_Return_Id", id))
