@@ -27,6 +27,25 @@ Public Class GenericTests
     End Sub
 
     <Fact>
+    Public Sub ProceduresNamedByTheClientRunWithTheirParameters()
+        Dim buyer = "B" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        Dim id = Soap.Col(Soap.Query("insert into tblBuyerMst (Buyer) values ('" & buyer & "') returning BuyerId").Single(), "BuyerId")
+        Dim byId = New Soap.Raw(Param("@BuyerId", "int", id))
+        For Each fill In {"ReturnDatasetFromProcedure", "FillDatasetFromProcedure", "FillDatasetFromProcedure_DS"}
+            Dim rows = Soap.Call(fill, "ProcedureName", "rBuyerDet", "Parameters", byId).Descendants("Table")
+            Assert.Equal(buyer, Soap.Col(rows.Single(), "Buyer"))
+        Next
+        Assert.Equal(id, Soap.Text("ExecuteProcedure", "ProcedureName", "rBuyerMstDelete", "Parameters", byId))
+        Assert.Empty(Soap.Query("select * from tblBuyerMst where BuyerId = " & id))
+        Assert.Equal("", Soap.Text("EcecuteProcedure", "ProcedureName", "rBuyerMstDelete", "Parameters", byId))
+
+        ' An error comes back as the message, or as the fills' Error table.
+        Dim wrong = New Soap.Raw(Param("@NoSuch", "int", 1))
+        Assert.Contains("NoSuch", Soap.Text("EcecuteProcedure", "ProcedureName", "rBuyerMstDelete", "Parameters", wrong))
+        Assert.Contains("NoSuch", Soap.Call("FillDatasetFromProcedure", "ProcedureName", "rBuyerDet", "Parameters", wrong).Descendants("Message").Single().Value)
+    End Sub
+
+    <Fact>
     Public Sub ParametersDeleteClearsOnlyThatCompany()
         Soap.Text("ExecuteNonQuery", "Query", "insert into TBS_PARAMETERS (Company_Id, Parameter_Name, Parameter_Value) values (99, 'Decimal', '3')")
         Assert.Null(Soap.Text("ParametersDelete", "Company_Id", 99))
