@@ -7,9 +7,8 @@ Public Class ImportsTests
     Private ReadOnly U As String = Guid.NewGuid().ToString("N").Substring(0, 8)
     Private ReadOnly Company As Integer = Rnd.Next(100000, 2000000000)
 
-    ' A DataSet argument of one table (its columns, then its rows, all as text, as from the Access tables),
-    ' sent as the client's proxy sends it: schema, then the diffgram with its data outside any namespace.
-    Private Shared Function Table(name As String, columns As String(), ParamArray rows As Object()()) As Soap.Raw
+    ' A DataSet argument of one table: its columns, then its rows, all as text, as from the Access tables.
+    Private Shared Function Table(name As String, columns As String(), ParamArray rows As Object()()) As DataSet
         Dim ds As New DataSet("NewDataSet")
         Dim t = ds.Tables.Add(name)
         For Each c In columns
@@ -18,11 +17,7 @@ Public Class ImportsTests
         For Each r In rows
             t.Rows.Add(r)
         Next
-        Dim schema As New IO.StringWriter(), diffgram As New IO.StringWriter()
-        ds.WriteXmlSchema(schema)
-        ds.WriteXml(diffgram, XmlWriteMode.DiffGram)
-        Return New Soap.Raw(schema.ToString().Substring(schema.ToString().IndexOf("<xs:schema")) &
-            diffgram.ToString().Replace("<NewDataSet>", "<NewDataSet xmlns="""">"))
+        Return ds
     End Function
 
     Private Shared Function Num(row As XElement, name As String) As Decimal
