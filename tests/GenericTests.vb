@@ -105,6 +105,14 @@ Public Class GenericTests
     End Sub
 
     <Fact>
+    Public Sub MakeDirCreatesThePublicFolder()
+        Dim folder = Path.Combine(Soap.SrcDir, "Public")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Soap.Call("makeDir")
+        Assert.True(Directory.Exists(folder))
+    End Sub
+
+    <Fact>
     Public Sub SaveUserdtlsinXmlAddsThenUpdatesTheScreenRow()
         Dim screen = "S" & Guid.NewGuid().ToString("N")
         For Each position In {"10,20", "30,40"}
