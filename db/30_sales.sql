@@ -23,7 +23,8 @@ CREATE TABLE TblSerialNoHdr (
     Return_Id integer,
     TransferId integer,
     Transfered varchar(1),
-    Mt_Return_Id integer
+    Mt_Return_Id integer,
+    SupReturn_Id integer
 );
 
 -- Documents below: a header with its details. Saving a header with OpType 'New' inserts it and returns its
