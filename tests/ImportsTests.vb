@@ -20,10 +20,6 @@ Public Class ImportsTests
         Return ds
     End Function
 
-    Private Shared Function Num(row As XElement, name As String) As Decimal
-        Return Decimal.Parse(Soap.Col(row, name), Globalization.CultureInfo.InvariantCulture)
-    End Function
-
     Private Shared ReadOnly CustomerColumns As String() = {"psCustomerCode", "sCustomerName", "scontactperson", "SCustype",
         "sAddress1", "sAddress2", "sPinCode", "Scity", "sState", "sCountry", "sPhone", "sFax", "sEmailId", "STinNo"}
 

@@ -4,26 +4,6 @@ Imports Xunit
 ' users and customer users, company with logo and banner, branches and warehouses, designations and
 ' departments, banks, transporters and drivers.
 Public Class Masters1Tests
-    ' Cells of a row written "Column=value|Column=value"; later pairs replace earlier ones.
-    Private Shared Function Cells(ParamArray specs() As String) As Object()
-        Dim values As New Dictionary(Of String, String)
-        For Each spec In specs
-            For Each pair In spec.Split("|"c)
-                Dim eq = pair.IndexOf("="c)
-                values(pair.Substring(0, eq)) = pair.Substring(eq + 1)
-            Next
-        Next
-        Return values.SelectMany(Function(kv) New Object() {kv.Key, kv.Value}).ToArray()
-    End Function
-
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    Private Shared Function Row(sql As String) As XElement
-        Return Soap.Query(sql).SingleOrDefault()
-    End Function
-
     ' The elements of that name (whatever its case) in an XmlDocument or DataSet answer: rows of a table, or cells.
     Private Shared Function Rows(answer As XElement, table As String) As List(Of XElement)
         Return answer.Descendants().Where(Function(e) String.Equals(e.Name.LocalName, table, StringComparison.OrdinalIgnoreCase)).ToList()

@@ -5,35 +5,6 @@ Imports Xunit
 ' terms and conditions, factory, pay holidays, e-invoice API settings, report scheduler, CRM events,
 ' opening-stock serial numbers, branch-wise opening balances, user access to companies, branches, customers.
 Public Class Masters2Tests
-    ' Cells of a row written "Column=value|Column=value"; later pairs replace earlier ones.
-    Private Shared Function Cells(ParamArray specs() As String) As Object()
-        Dim values As New Dictionary(Of String, String)
-        For Each spec In specs
-            For Each pair In spec.Split("|"c)
-                Dim eq = pair.IndexOf("="c)
-                values(pair.Substring(0, eq)) = pair.Substring(eq + 1)
-            Next
-        Next
-        Return values.SelectMany(Function(kv) New Object() {kv.Key, kv.Value}).ToArray()
-    End Function
-
-    Private Shared Function Row(sql As String) As XElement
-        Return Soap.Query(sql).SingleOrDefault()
-    End Function
-
-    Private Shared Function Num(row As XElement, name As String) As Decimal
-        Return Decimal.Parse(Soap.Col(row, name), Globalization.CultureInfo.InvariantCulture)
-    End Function
-
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    ' A number no other test run uses, for ids that the client chooses (warehouses, users, reports).
-    Private Shared Function Unique() As Integer
-        Return Random.Shared.Next(100000000, Integer.MaxValue)
-    End Function
-
     Private Const Customer = "Customer_Name=Arun Traders|Contact_Person=Arun|Type=C|Address1=1 Main Road|Address2=|Area_Code=600001|" &
         "City=Chennai|Zip_Code=600001|State=Tamil Nadu|Country=India|Phone=044-1234|Fax=|EmailId=a@t.in|AccountsMailId=acc@t.in|" &
         "PurchaseMailId=pur@t.in|PurchaseMail_Pwd=pw|TIN_No=T1|Exceed_Days=30|Active=Y|bank=City Bank|IssueDate=01/01/2026|" &

@@ -3,30 +3,6 @@ Imports Xunit
 ' Jobs D1 to D8: purchase order, purchase receipt (GRN) with serial numbers, supplier return delete,
 ' bill payment, debit note, payment receipt, credit note, payment collection slip.
 Public Class PurchaseTests
-    ' Cells of a row written "Column=value|Column=value"; later pairs replace earlier ones.
-    Private Shared Function Cells(ParamArray specs() As String) As Object()
-        Dim values As New Dictionary(Of String, String)
-        For Each spec In specs
-            For Each pair In spec.Split("|"c)
-                Dim eq = pair.IndexOf("="c)
-                values(pair.Substring(0, eq)) = pair.Substring(eq + 1)
-            Next
-        Next
-        Return values.SelectMany(Function(kv) New Object() {kv.Key, kv.Value}).ToArray()
-    End Function
-
-    Private Shared Function Row(sql As String) As XElement
-        Return Soap.Query(sql).SingleOrDefault()
-    End Function
-
-    Private Shared Function Num(row As XElement, name As String) As Decimal
-        Return Decimal.Parse(Soap.Col(row, name), Globalization.CultureInfo.InvariantCulture)
-    End Function
-
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
     Private Const Stamp = "Created_by=1|Created_on=01/05/2026|Modified_by=0|Modified_on=|Fiscal_Year=2026"
 
     Private Const PoHeader = "PO_No=11|PO_Date=01/05/2026|Company_Id=1|Supplier_Id=4|Total_Amount=100.456|Discount_Amount=0|" &

@@ -50,18 +50,13 @@ Public Class SalesTests
         Return {table, cells.ToArray()}
     End Function
 
-    ' Calls a save method with its XmlDocument made of the rows given, written without indentation as the
-    ' client's proxy writes it.
+    ' Calls a save method with its XmlDocument made of the rows given.
     Private Shared Function Save(method As String, ParamArray rows()() As Object) As String
         Dim flat As New List(Of Object)
         For Each r In rows
             flat.AddRange(r)
         Next
-        Return Soap.Text(method, "xmlDoc", Xml(flat.ToArray()))
-    End Function
-
-    Private Shared Function Xml(ParamArray rows() As Object) As Soap.Raw
-        Return New Soap.Raw(Soap.Doc(rows).ToString(SaveOptions.DisableFormatting))
+        Return Soap.Text(method, "xmlDoc", Soap.Doc(flat.ToArray()))
     End Function
 
     Private Shared Function Rows(sql As String) As List(Of XElement)
@@ -83,19 +78,6 @@ Public Class SalesTests
 
     Private Shared Function Stored(table As String, key As String, value As Object, column As String) As String
         Return Soap.Col(One(table, key, value), column)
-    End Function
-
-    Private Shared Function Num(row As XElement, name As String) As Decimal
-        Return Decimal.Parse(Soap.Col(row, name), Globalization.CultureInfo.InvariantCulture)
-    End Function
-
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 10)
-    End Function
-
-    ' A number no other test run uses, for ids that the client gives (bills of the e-invoice data, calls).
-    Private Shared Function Unique() As Integer
-        Return Random.Shared.Next(100000000, Integer.MaxValue)
     End Function
 
     ' A serial number in stock, as a purchase receipt leaves it.
@@ -381,7 +363,7 @@ Public Class SalesTests
     Public Sub FollowUpPhotoComesBackByteForByteFromImgRetrieveAndFollowUpDeleteRemovesTheCallsFollowUps()
         Dim callId = Unique()
         Dim photo = Enumerable.Range(0, 700).Select(Function(i) CByte(i Mod 256)).ToArray()
-        Assert.Null(Soap.Text("FollowUpSave", "xmlDoc", Xml(Row("TBS_FollowUp_Detail_MST", FollowUp, "CALL_ID", callId, "STATUS_DESC", "called back", "FOLLOW_UP_TIME", "10:30", "Optype", "New")), "Photo", photo))
+        Assert.Null(Soap.Text("FollowUpSave", "xmlDoc", Soap.Doc(Row("TBS_FollowUp_Detail_MST", FollowUp, "CALL_ID", callId, "STATUS_DESC", "called back", "FOLLOW_UP_TIME", "10:30", "Optype", "New")), "Photo", photo))
         Assert.Equal("called back", Stored("TBS_FollowUp_Detail_MST", "CALL_ID", callId, "STATUS_DESC"))
         Dim img = Soap.[Call]("ImgRetrieve", "CALL_ID", callId).Descendants().Single(Function(e) e.Name.LocalName.Equals("Img", StringComparison.OrdinalIgnoreCase))
         Assert.Equal(photo, Convert.FromBase64String(img.Value))
@@ -393,7 +375,7 @@ Public Class SalesTests
     <Fact>
     Public Sub SalesFollowUpSaveStoresTheFollowUpAndQuotationFollowUpDeleteRemovesIt()
         Dim quotation = Unique()
-        Assert.Null(Soap.Text("SalesFollowUpSave", "xmlDoc", Xml(Row("TBS_Sales_FOLLOW_UP", FollowUp, "CALL_ID", quotation, "EcontactPerson", "Ravi", "Optype", "New")), "Photo", New Byte() {1, 2, 3}))
+        Assert.Null(Soap.Text("SalesFollowUpSave", "xmlDoc", Soap.Doc(Row("TBS_Sales_FOLLOW_UP", FollowUp, "CALL_ID", quotation, "EcontactPerson", "Ravi", "Optype", "New")), "Photo", New Byte() {1, 2, 3}))
         Dim got = One("TBS_Sales_FOLLOW_UP", "CALL_ID", quotation)
         Assert.Equal("Ravi", Soap.Col(got, "EcontactPerson"))
         Assert.Equal("AQID", Soap.Col(got, "Img"))

@@ -85,6 +85,38 @@ Public Module Soap
         Return result.Descendants("Table").ToList()
     End Function
 
+    ' The one row of a query, or Nothing.
+    Public Function Row(sql As String) As XElement
+        Return Query(sql).SingleOrDefault()
+    End Function
+
+    ' A numeric column of a row.
+    Public Function Num(row As XElement, name As String) As Decimal
+        Return Decimal.Parse(Col(row, name), CultureInfo.InvariantCulture)
+    End Function
+
+    ' Cells of a row written "Column=value|Column=value", for Doc; later pairs replace earlier ones.
+    Public Function Cells(ParamArray specs() As String) As Object()
+        Dim values As New Dictionary(Of String, String)
+        For Each spec In specs
+            For Each pair In spec.Split("|"c)
+                Dim eq = pair.IndexOf("="c)
+                values(pair.Substring(0, eq)) = pair.Substring(eq + 1)
+            Next
+        Next
+        Return values.SelectMany(Function(kv) New Object() {kv.Key, kv.Value}).ToArray()
+    End Function
+
+    ' A text no other test run uses.
+    Public Function Tag() As String
+        Return Guid.NewGuid().ToString("N").Substring(0, 10)
+    End Function
+
+    ' A number no other test run uses, for ids that the client chooses.
+    Public Function Unique() As Integer
+        Return Random.Shared.Next(100000000, Integer.MaxValue)
+    End Function
+
     ' A column of a row, whatever the case of its name.
     Public Function Col(row As XElement, name As String) As String
         Dim cell = row.Elements().FirstOrDefault(Function(e) String.Equals(e.Name.LocalName, name, StringComparison.OrdinalIgnoreCase))
