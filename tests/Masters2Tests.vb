@@ -57,6 +57,15 @@ Public Class Masters2Tests
     End Sub
 
     <Fact>
+    Public Sub CustomerSaveKeepsTheCustomerAndItsGoodBillWhenALaterOpeningBillFails()
+        Dim t = Tag()
+        Dim id = Soap.Text("CustomerSave", "xmlDoc", Soap.Doc("TBS_CUSTOMER_MST", Cells(Customer, "Customer_Name=" & t),
+            "TBS_OPEN_DTL", Cells(OpenBill), "TBS_OPEN_DTL", Cells(OpenBill, "BillNo=" & New String("X"c, 300))), "TotAmt", 30)
+        Assert.Equal(t, Soap.Col(Row("select * from TBS_CUSTOMER_MST where Customer_Id = " & id), "Customer_Name"))
+        Assert.Equal({"OB-1"}, Soap.Query("select * from TBS_OPEN_DTL where CustomerId = " & id).Select(Function(b) Soap.Col(b, "BillNo")))
+    End Sub
+
+    <Fact>
     Public Sub CustomerDetailsUpdateSetsTheStatusAndContractsSaveAndEdit()
         Dim cust = Soap.Text("CustomerSave", "xmlDoc", Soap.Doc("TBS_CUSTOMER_MST", Cells(Customer, "Customer_Name=" & Tag())), "TotAmt", 0)
         Assert.Equal(cust, Soap.Text("CustomerDetailsUpdate", "xmlDoc",

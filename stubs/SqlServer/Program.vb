@@ -16,7 +16,10 @@
 '               values come back in the client's output parameters; a FUNCTION's rows come back as a
 '               result set.
 '   Transactions from the transaction manager requests run as BEGIN/COMMIT/ROLLBACK; a connection
-'               reset rolls back what is open. A PostgreSQL error comes back as an ERROR token
+'               reset rolls back what is open. While a transaction is open, each request (a batch, or
+'               one call of an RPC) runs under a savepoint of its own, released when it succeeds and
+'               rolled back to when it fails: as on SQL Server, an error undoes the failing request
+'               alone and the transaction goes on (PostgreSQL would abort all of it). A PostgreSQL error comes back as an ERROR token
 '               (number 50000, class 16) with PostgreSQL's message.
 '
 ' Row-count convention: a procedure may declare an INOUT parameter named rows_affected (integer,
@@ -201,10 +204,12 @@ Public Class Session
                 Tokens.Done(_w, TOKEN_DONE, DONE_FINAL, 0, 0)
                 Return
             End If
-            Using cmd = Command(sql)
-                Dim changed = Pg.SendResults(_w, cmd, False)
-                Tokens.Done(_w, TOKEN_DONE, If(changed >= 0, DONE_COUNT, 0), If(changed >= 0, &HC5, 0), Math.Max(changed, 0))
-            End Using
+            Guarded(Sub()
+                        Using cmd = Command(sql)
+                            Dim changed = Pg.SendResults(_w, cmd, False)
+                            Tokens.Done(_w, TOKEN_DONE, If(changed >= 0, DONE_COUNT, 0), If(changed >= 0, &HC5, 0), Math.Max(changed, 0))
+                        End Using
+                    End Sub)
         Catch ex As Exception
             SendError(ex, TOKEN_DONE, False)
         End Try
@@ -257,14 +262,15 @@ Public Class Session
         Loop While s.Position < s.Length
         For i = 0 To calls.Count - 1
             Dim more = i < calls.Count - 1
+            Dim c = calls(i)
             Try
                 RequireLogin()
-                If calls(i).ProcId = 10 OrElse Key(calls(i).Name) = "sp_executesql" Then
-                    ExecuteSql(calls(i), more)
-                ElseIf calls(i).ProcId <> 0 Then
-                    Throw New SqlServerError(String.Format("The stand-in does not handle system procedure {0}.", calls(i).ProcId))
+                If c.ProcId = 10 OrElse Key(c.Name) = "sp_executesql" Then
+                    Guarded(Sub() ExecuteSql(c, more))
+                ElseIf c.ProcId <> 0 Then
+                    Throw New SqlServerError(String.Format("The stand-in does not handle system procedure {0}.", c.ProcId))
                 Else
-                    CallRoutine(calls(i), more)
+                    Guarded(Sub() CallRoutine(c, more))
                 End If
             Catch ex As Exception
                 SendError(ex, TOKEN_DONEPROC, more, calls(i).Name)
@@ -387,6 +393,20 @@ Public Class Session
         Using cmd = Command(sql)
             cmd.ExecuteNonQuery()
         End Using
+    End Sub
+
+    ''' <summary>Runs one request; inside a transaction, under a savepoint that its error rolls back to.</summary>
+    Private Sub Guarded(work As Action)
+        If Not _inTransaction Then work() : Return
+        Execute("SAVEPOINT request")
+        Try
+            work()
+        Catch
+            Execute("ROLLBACK TO SAVEPOINT request")
+            Throw
+        Finally
+            Execute("RELEASE SAVEPOINT request")
+        End Try
     End Sub
 
     Private Function Descriptor() As Byte()
