@@ -19,8 +19,8 @@
 '               reset rolls back what is open. While a transaction is open, each request (a batch, or
 '               one call of an RPC) runs under a savepoint of its own, released when it succeeds and
 '               rolled back to when it fails: as on SQL Server, an error undoes the failing request
-'               alone and the transaction goes on (PostgreSQL would abort all of it). A PostgreSQL error comes back as an ERROR token
-'               (number 50000, class 16) with PostgreSQL's message.
+'               alone and the transaction goes on (PostgreSQL would abort all of it). A PostgreSQL
+'               error comes back as an ERROR token (number 50000, class 16) with PostgreSQL's message.
 '
 ' Row-count convention: a procedure may declare an INOUT parameter named rows_affected (integer,
 ' default 0) that the client never passes. The procedure sets it to the number of rows it changed;
@@ -273,7 +273,7 @@ Public Class Session
                     Guarded(Sub() CallRoutine(c, more))
                 End If
             Catch ex As Exception
-                SendError(ex, TOKEN_DONEPROC, more, calls(i).Name)
+                SendError(ex, TOKEN_DONEPROC, more, c.Name)
             End Try
         Next
     End Sub
