@@ -158,7 +158,7 @@ Partial Public Class WovenService
             If Not (Parameters Is Nothing) Then
                 Dim sParam As SqlParameter
                 For Each sParam In Parameters
-                    SqlCmd.Parameters.AddWithValue(sParam.ParameterName, sParam.Value)
+                    SqlCmd.Parameters.AddWithValue(sParam.ParameterName, sParam.Value).Direction = sParam.Direction
                 Next
             End If
             SqlCmd.Connection = SqlCon
@@ -170,7 +170,7 @@ Partial Public Class WovenService
             Return "Error: " & ex.Message
         End Try
         DisposeConnect()
-        ExecuteProcedure = Parameters(0).Value.ToString
+        If SqlCmd.Parameters.Count > 0 Then ExecuteProcedure = SqlCmd.Parameters(0).Value.ToString
         Parameters = Nothing
     End Function
 #End Region
@@ -359,7 +359,7 @@ Partial Public Class WovenService
             Parameters = Nothing
             Return xmldoc
         Catch ex As Exception
-
+            DisposeConnect()
 
             Dim Dt As New DataTable("Error")
             Try
@@ -413,7 +413,7 @@ Partial Public Class WovenService
             Parameters = Nothing
             Return returnDS
         Catch ex As Exception
-
+            DisposeConnect()
             Dim Dt As New DataTable("Error")
             Try
                 Dt.Columns.Add("Message", System.Type.GetType("System.String"))
@@ -465,7 +465,7 @@ Partial Public Class WovenService
             Parameters = Nothing
             Return xmldoc
         Catch ex As Exception
-
+            DisposeConnect()
             Dim Dt As New DataTable("Error")
             Try
                 Dt.Columns.Add("Message", System.Type.GetType("System.String"))
@@ -518,7 +518,7 @@ Partial Public Class WovenService
             Parameters = Nothing
             Return ReturnDS
         Catch ex As Exception
-
+            DisposeConnect()
             Dim Dt As New DataTable("Error")
             Try
                 Dt.Columns.Add("Message", System.Type.GetType("System.String"))
@@ -545,6 +545,7 @@ Partial Public Class WovenService
         MakeConnect()
         SqlDataAdap = New SqlDataAdapter(StrQry, SqlCon)
         SqlDataAdap.Fill(DS)
+        DisposeConnect()
         If DS.Tables(0).Rows.Count <> 0 Then
             Return True
         Else

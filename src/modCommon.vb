@@ -31,9 +31,9 @@ Module modCommon
         Dim CheckData As String
         If xdoc.DocumentElement.HasChildNodes Then
             For Each xNode1 In xdoc.DocumentElement.ChildNodes
-                ' A new table starts only when the element name differs from the one just before
-                ' it, so elements with the same name must be next to each other.
-                If CheckData <> xNode1.Name Then
+                ' A new table starts at the first element of each name; later elements of that
+                ' name add rows to it, wherever they stand.
+                If Not cnvtToDs.Tables.Contains(xNode1.Name) Then
                     CheckData = xNode1.Name
                     Dtable = New DataTable(CheckData)
                     ' Columns come from the first element of each name, so later elements may only
@@ -47,6 +47,7 @@ Module modCommon
                     Dtable.Rows.Add(Drow)
                     cnvtToDs.Tables.Add(Dtable)
                 Else
+                    Dtable = cnvtToDs.Tables(xNode1.Name)
                     Drow = Dtable.NewRow()
                     For i = 0 To xNode1.ChildNodes.Count - 1
                         xNode2 = xNode1.ChildNodes.Item(CInt(i))
@@ -77,7 +78,7 @@ Module modCommon
         nf = ci.NumberFormat
         nf.NumberDecimalDigits = intDec
         ' With 2 digits, 1234.567 formats as "1,234.57" and reads back as 1234.57.
-        GetNumber = CDbl(dblTot.ToString("N", nf))
+        GetNumber = Double.Parse(dblTot.ToString("N", nf), nf)
     End Function
 
     Public Function Get_Decimal_Format(ByVal Digits As Integer)

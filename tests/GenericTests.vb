@@ -5,8 +5,8 @@ Imports Xunit
 ' Generic jobs (A1 to A9) and the city master (B2).
 Public Class GenericTests
     ' A SqlParameter as the client's proxy sends it in a Parameters array.
-    Private Shared Function Param(name As String, type As String, value As Object) As String
-        Return "<SqlParameter><ParameterName>" & name & "</ParameterName><Value xsi:type=""xsd:" & type & """>" & value & "</Value></SqlParameter>"
+    Private Shared Function Param(name As String, type As String, value As Object, Optional direction As String = "Input") As String
+        Return "<SqlParameter><ParameterName>" & name & "</ParameterName><Direction>" & direction & "</Direction><Value xsi:type=""xsd:" & type & """>" & value & "</Value></SqlParameter>"
     End Function
 
     <Fact>
@@ -27,6 +27,11 @@ Public Class GenericTests
     End Sub
 
     <Fact>
+    Public Sub ChkRecordsClosesItsConnection()
+        Soap.ClosesItsConnections(Sub() Soap.Text("ChkRecords", "StrQry", "select 1"))
+    End Sub
+
+    <Fact>
     Public Sub ProceduresNamedByTheClientRunWithTheirParameters()
         Dim buyer = "B" & Guid.NewGuid().ToString("N").Substring(0, 8)
         Dim id = Soap.Col(Soap.Query("insert into tblBuyerMst (Buyer) values ('" & buyer & "') returning BuyerId").Single(), "BuyerId")
@@ -38,6 +43,12 @@ Public Class GenericTests
         Assert.Equal(id, Soap.Text("ExecuteProcedure", "ProcedureName", "rBuyerMstDelete", "Parameters", byId))
         Assert.Empty(Soap.Query("select * from tblBuyerMst where BuyerId = " & id))
         Assert.Equal("", Soap.Text("EcecuteProcedure", "ProcedureName", "rBuyerMstDelete", "Parameters", byId))
+
+        ' ExecuteProcedure answers the first parameter as the procedure left it, and needs none.
+        Dim city = Soap.Text("ExecuteProcedure", "ProcedureName", "USP_CityMst_Save", "Parameters", New Soap.Raw(Param("@City_Id", "int", 0, "InputOutput") &
+            Param("@City_Code", "int", 3) & Param("@City_Name", "string", buyer) & Param("@Active", "string", "Y") & Param("@IsSecondary", "string", "N") & Param("@Optype", "string", "New")))
+        Assert.Equal(buyer, Soap.Col(Soap.Row("select City_Name from TBS_CITY_MST where City_Id = " & city), "City_Name"))
+        Assert.Null(Soap.Text("ExecuteProcedure", "ProcedureName", "aRepCountryMst"))
 
         ' An error comes back as the message, or as the fills' Error table.
         Dim wrong = New Soap.Raw(Param("@NoSuch", "int", 1))

@@ -117,6 +117,17 @@ Public Module Soap
         Return Random.Shared.Next(100000000, Integer.MaxValue)
     End Function
 
+    ' Runs a call ten times and checks that the service closed the connections it opened: each one
+    ' left open stays in the database's count of connections.
+    Public Sub ClosesItsConnections(action As Action)
+        Const count = "select count(*) as n from pg_stat_activity where datname = 'TARGET'"
+        Dim before = Num(Row(count), "n")
+        For i = 1 To 10
+            action()
+        Next
+        Xunit.Assert.True(Num(Row(count), "n") - before < 3, "connections left open")
+    End Sub
+
     ' A column of a row, whatever the case of its name.
     Public Function Col(row As XElement, name As String) As String
         Dim cell = row.Elements().FirstOrDefault(Function(e) String.Equals(e.Name.LocalName, name, StringComparison.OrdinalIgnoreCase))
