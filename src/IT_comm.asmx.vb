@@ -75,7 +75,8 @@ Partial Public Class WovenService
             RepCountryMst = GetXMLDoc(DS)
             Return RepCountryMst
         Catch ex As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod()> _
@@ -194,7 +195,8 @@ Partial Public Class WovenService
             rBuyerDet = New XmlDocument
             rBuyerDet = GetXMLDoc(DS)
         Catch
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod()> _
@@ -243,17 +245,22 @@ Partial Public Class WovenService
             For intCtr = 0 To dsSave.Tables.Count - 1
                 strTables = strTables & dsSave.Tables(intCtr).ToString & ","
             Next
+            sqlTran = SqlCon.BeginTransaction
             Try
                 Dim cmdComm As New SqlCommand
                 Dim prmPara As New SqlParameter
 
                 cmdComm.Connection = SqlCon
+                cmdComm.Transaction = sqlTran
                 cmdComm.CommandType = CommandType.StoredProcedure
                 cmdComm.CommandText = "bBuyerPortFolioRet"
                 prmPara = cmdComm.Parameters.Add("@BuyerId", lngBuyid)
                 prmPara = cmdComm.Parameters.Add("@Type", "D")
                 cmdComm.ExecuteNonQuery()
             Catch ex As Exception
+                sqlTran.Rollback()
+                bBuyerPortFolioSave = ex.Message
+                Exit Function
             End Try
             Try
                 If InStr(LCase(strTables), "tblbuyercontactdtl") > 0 Then
@@ -262,6 +269,7 @@ Partial Public Class WovenService
                         Dim prmPara As New SqlParameter
 
                         cmdComm.Connection = SqlCon
+                        cmdComm.Transaction = sqlTran
                         cmdComm.CommandType = CommandType.StoredProcedure
                         cmdComm.CommandText = "bBuyerContactDtlSave"
 
@@ -281,6 +289,7 @@ Partial Public Class WovenService
             Catch ex As NullReferenceException
 
             Catch ex As Exception
+                sqlTran.Rollback()
                 bBuyerPortFolioSave = ex.Message
                 Exit Function
             End Try
@@ -291,6 +300,7 @@ Partial Public Class WovenService
                         Dim cmdComm As New SqlCommand
                         Dim prmPara As New SqlParameter
                         cmdComm.Connection = SqlCon
+                        cmdComm.Transaction = sqlTran
                         cmdComm.CommandType = CommandType.StoredProcedure
                         cmdComm.CommandText = "bBuyerNomVendor"
                         prmPara = New SqlParameter
@@ -306,6 +316,7 @@ Partial Public Class WovenService
             Catch ex As NullReferenceException
 
             Catch ex As Exception
+                sqlTran.Rollback()
                 bBuyerPortFolioSave = ex.Message
                 Exit Function
             End Try
@@ -316,6 +327,7 @@ Partial Public Class WovenService
                         Dim cmdComm As New SqlCommand
                         Dim prmPara As New SqlParameter
                         cmdComm.Connection = SqlCon
+                        cmdComm.Transaction = sqlTran
                         cmdComm.CommandType = CommandType.StoredProcedure
                         cmdComm.CommandText = "bBuyerAppIns"
                         With dsSave.Tables("tblBuyerCheckDtl").Rows(intCtr)
@@ -334,6 +346,7 @@ Partial Public Class WovenService
             Catch ex As NullReferenceException
 
             Catch ex As Exception
+                sqlTran.Rollback()
                 bBuyerPortFolioSave = ex.Message
                 Exit Function
             End Try
@@ -342,6 +355,7 @@ Partial Public Class WovenService
                     Dim cmdComm As New SqlCommand
                     Dim prmPara As New SqlParameter
                     cmdComm.Connection = SqlCon
+                    cmdComm.Transaction = sqlTran
                     cmdComm.CommandType = CommandType.StoredProcedure
                     cmdComm.CommandText = "bBuyerLabTest"
                     With dsSave.Tables("tblBuyerLab").Rows(0)
@@ -364,6 +378,7 @@ Partial Public Class WovenService
             Catch ex As NullReferenceException
 
             Catch ex As Exception
+                sqlTran.Rollback()
                 bBuyerPortFolioSave = ex.Message
                 Exit Function
             End Try
@@ -373,17 +388,22 @@ Partial Public Class WovenService
                 Dim prmPara As New SqlParameter
 
                 cmdComm.Connection = SqlCon
+                cmdComm.Transaction = sqlTran
                 cmdComm.CommandType = CommandType.StoredProcedure
                 cmdComm.CommandText = "bBuyerPortFolioRet"
                 prmPara = cmdComm.Parameters.Add("@BuyerId", lngBuyid)
                 prmPara = cmdComm.Parameters.Add("@Type", "U")
                 cmdComm.ExecuteNonQuery()
             Catch ex As Exception
+                sqlTran.Rollback()
+                bBuyerPortFolioSave = ex.Message
+                Exit Function
             End Try
-            DisposeConnect()
+            sqlTran.Commit()
         Catch ex As Exception
-            DisposeConnect()
             bBuyerPortFolioSave = ex.Message
+        Finally
+            DisposeConnect()
         End Try
     End Function
 End Class

@@ -463,7 +463,9 @@ Partial Public Class WovenService
             sqlComm = Nothing
             sqlParam = Nothing
         Catch Exp As Exception
-            MsgBox(Exp.ToString)
+            Return Exp.Message
+        Finally
+            DisposeConnect()
         End Try
 
     End Function

@@ -81,6 +81,8 @@ Partial Public Class WovenService
             XmlDoc = Me.GetXMLDoc(DS)
             Return XmlDoc
         Catch SqlExc As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -105,6 +107,7 @@ Partial Public Class WovenService
             SqlComm.ExecuteNonQuery()
 
         Catch SqlExc As SqlException
+            DisposeConnect()
             Return SqlExc.Message
         End Try
         DisposeConnect()
@@ -203,6 +206,8 @@ Partial Public Class WovenService
             XmlDoc = Me.GetXMLDoc(DS)
             Return XmlDoc
         Catch SqlExc As SqlException
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -312,6 +317,8 @@ Partial Public Class WovenService
             XmlDoc = Me.GetXMLDoc(DS)
             Return XmlDoc
         Catch SqlExc As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 

@@ -46,8 +46,9 @@ Partial Public Class WovenService
             Param = Nothing
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
-
+            Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
 
     End Function

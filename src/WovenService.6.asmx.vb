@@ -43,7 +43,7 @@ Partial Public Class WovenService
             End If
             sqlTran.Commit()
         Catch SqlExp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return SqlExp.Message
         Finally : SqlParam = Nothing : sqlTran = Nothing : SqlParam = Nothing : DisposeConnect()
         End Try
@@ -138,7 +138,7 @@ Partial Public Class WovenService
             sqlTran.Commit()
             Return l_Trans
         Catch SqlExp As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return SqlExp.Message
         Finally : SqlParam = Nothing : sqlTran = Nothing : SqlCmd = Nothing : DisposeConnect()
         End Try
@@ -167,7 +167,8 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             UserRet = xmlDoc
         Catch SqlExc As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region
@@ -269,7 +270,8 @@ Partial Public Class WovenService
             xmlDoc = GetXMLDoc(DS)
             CustUserRet = xmlDoc
         Catch SqlExc As Exception
-
+            DisposeConnect()
+            Throw
         End Try
     End Function
 

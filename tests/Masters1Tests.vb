@@ -88,6 +88,11 @@ Public Class Masters1Tests
         Assert.Equal("Cid", Soap.Col(Rows(folio, "tblBuyerContactDtl").Single(), "ContactName"))
         Assert.Empty(Rows(folio, "tblBuyerLab"))
 
+        ' A save whose row fails answers the error and leaves the portfolio as it was; one with no rows closes its connection.
+        Assert.Contains("too long", Soap.Text("bBuyerPortFolioSave", "XmlDoc", Soap.Doc("tblBuyerContactDtl", Cells(contact, "ContactName=" & New String("x"c, 120))), "lngBuyid", id))
+        Assert.Equal("Cid", Soap.Col(Rows(Soap.Call("bBuyerPortFolioReterive", "lngBuyerId", id), "tblBuyerContactDtl").Single(), "ContactName"))
+        Soap.ClosesItsConnections(Sub() Assert.Equal("No Records Found", Soap.Text("bBuyerPortFolioSave", "XmlDoc", Soap.Doc(), "lngBuyid", id)))
+
         Assert.Null(Soap.Text("bBuyerPortFolioDelete", "lngBuyerId", id))
         Assert.Empty(Soap.Call("bBuyerPortFolioReterive", "lngBuyerId", id).Descendants("BuyerId"))
     End Sub
@@ -124,8 +129,9 @@ Public Class Masters1Tests
         Assert.Equal(name, Soap.Col(Rows(Soap.Call("UserRet", "lngUserid", id), "Table").Single(), "User_Name"))
 
         Assert.Equal(id, Soap.Text("UserSave", "xmlDoc", Soap.Doc("TBS_USER_MST", Cells(user, "User_Id=" & id & "|Department=Stores|OpType=Edit"))))
-        Soap.Text("UserPasswordUpdate", "lngUserId", id, "StrPassword", "secret", "StrPassword1", "secret1")
-        Soap.Text("UserDeviceIdUpdate", "lngUserId", id, "StrDeviceid", "DEV1", "StrIMEINO1", "IMEI1", "StrIMEINO2", "IMEI2")
+        Soap.ClosesItsConnections(Sub() Soap.Text("UserPasswordUpdate", "lngUserId", id, "StrPassword", "secret", "StrPassword1", "secret1"))
+        Soap.ClosesItsConnections(Sub() Soap.Text("UserDeviceIdUpdate", "lngUserId", id, "StrDeviceid", "DEV1", "StrIMEINO1", "IMEI1", "StrIMEINO2", "IMEI2"))
+        Assert.Contains("too long", Soap.Text("UserPasswordUpdate", "lngUserId", id, "StrPassword", New String("p"c, 120), "StrPassword1", "x"))
         Dim stored = Rows(Soap.Call("UserRet", "lngUserid", id), "Table").Single()
         Assert.Equal({"Stores", "secret", "secret1", "DEV1", "IMEI2"}, {Soap.Col(stored, "Department"), Soap.Col(stored, "Password"),
             Soap.Col(stored, "New_Password"), Soap.Col(stored, "Deviceid"), Soap.Col(stored, "IMEINO2")})
