@@ -170,7 +170,7 @@ Partial Public Class WovenService
             ProformaInvoiceSave = CStr(Quotation_Id)
 
         Catch SqlEx As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             ProformaInvoiceSave = SqlEx.Message
         Finally
             SQLCmd = Nothing
@@ -205,7 +205,7 @@ Partial Public Class WovenService
             SQLCmd.ExecuteNonQuery()
             sqlTran.Commit()
         Catch SqlEx As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             QuotationDelete = SqlEx.Message
         Finally
             SQLParam = Nothing
@@ -239,7 +239,7 @@ Partial Public Class WovenService
             SQLCmd.ExecuteNonQuery()
             sqlTran.Commit()
         Catch SqlEx As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             ProformaDelete = SqlEx.Message
         Finally
             SQLParam = Nothing

@@ -90,8 +90,9 @@ Partial Public Class WovenService
             Param = Nothing
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
-
+            Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -142,8 +143,10 @@ Partial Public Class WovenService
 
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
-            Exit Function
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
+            Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
 
     End Function
@@ -192,8 +195,10 @@ Partial Public Class WovenService
             Return ReturnValue
 
         Catch ex As Exception
-            MsgBox(ex.ToString)
-            Exit Function
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
+            Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
 
     End Function

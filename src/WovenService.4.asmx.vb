@@ -169,6 +169,8 @@ Partial Public Class WovenService
             DisposeConnect()
             ImgRetrieve = DS
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 

@@ -243,7 +243,7 @@ Partial Public Class WovenService
             sqlTran.Commit()
             DeliveryChellanSave = Delivery_Chellan_Id
         Catch ex As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             DeliveryChellanSave = ex.Message
         Finally
             sqlcmd_Chellan = Nothing

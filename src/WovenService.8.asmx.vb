@@ -171,7 +171,7 @@ Partial Public Class WovenService
             sqlTran.Commit()
             Return Id
         Catch sqlex As SqlException
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return sqlex.Message
         Finally
             sqlCmd = Nothing

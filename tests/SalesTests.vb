@@ -309,6 +309,13 @@ Public Class SalesTests
         Dim got = One("TBL_SALES_E_Invoice_E_WAY", "SalesBillId", b2)
         Assert.Equal("ewb-m", Soap.Col(got, "EwbNo"))
         Assert.Equal("16/12/2026 11:59:00 PM", Soap.Col(got, "EwbValidTill"))
+        Soap.ClosesItsConnections(Sub() Assert.Equal(b2.ToString(), Save("UpdateEwayBillResponse", Row(E, "SalesBillId EwbNo EwbDt EwbValidTill Createdate EwbCreatedBy EwIsManual Optype",
+            "SalesBillId", b2, "EwbNo", "ewb-e", "Optype", "Edit"))))
+
+        ' A response that fails answers the error and closes its connection.
+        Soap.ClosesItsConnections(Sub() Assert.Contains("Conversion failed", Save("UpdateEInvoiceResponse", Row(E, "SalesBillId Irn AckNo AckDt Createdate CreatedBy IsManual Optype",
+            "SalesBillId", b1, "Irn", "irn-x", "Createdate", "25/12/2026", "Optype", "New"))))
+        Assert.Equal("irn-m", Stored("TBL_SALES_E_Invoice_E_WAY", "SalesBillId", b1, "Irn"))
     End Sub
 
     <Fact>
@@ -319,12 +326,14 @@ Public Class SalesTests
         Assert.Equal("331000123456", Stored("TBL_SALES_E_Invoice_E_WAY", "SalesBillId", bill, "EwbNo"))
 
         Rows("insert into EwbDtls (Sales_Bill_Id, VehNo) values (" & bill & ", 'old') returning Sales_Bill_Id")
-        Assert.Null(Soap.Text("UpdateEwaybilldetails", "lngUserId", bill, "StrTransId", "33AAA", "StrTransName", "Speedy", "StrTransMode", "1", "StrDistance", "120",
+        Soap.ClosesItsConnections(Sub() Assert.Null(Soap.Text("UpdateEwaybilldetails", "lngUserId", bill, "StrTransId", "33AAA", "StrTransName", "Speedy", "StrTransMode", "1", "StrDistance", "120",
             "StrTransDocNo", "LR9", "StrTransDocDt", "15/12/2026", "StrVehNo", "TN09Z9", "StrVehType", "R", "StrPincode", "600001", "StrDisCity", "Chennai",
-            "StrDisState", "Tamil Nadu", "StrDisStateCode", "33"))
+            "StrDisState", "Tamil Nadu", "StrDisStateCode", "33")))
         Dim got = One("EwbDtls", "Sales_Bill_Id", bill)
         Assert.Equal("TN09Z9", Soap.Col(got, "VehNo"))
         Assert.Equal(120D, Num(got, "Distance"))
+        ' A failing update answers the error.
+        Assert.Contains("numeric", Soap.Text("UpdateEwaybilldetails", "lngUserId", bill, "StrDistance", "120 km"))
     End Sub
 
     <Fact>
