@@ -613,7 +613,7 @@ CREATE TABLE tbl_CustomerLog_dtl (
     Customer_Id integer
 );
 
--- BranchLogDelete calls this one with a customer-log row.
+-- CustomerLogDelete calls this one with a customer-log row.
 CREATE PROCEDURE USP_Cutomerlog_dtl_Delete(UserID integer, Customer_Id integer, OpType varchar)
 LANGUAGE plpgsql AS $$
 BEGIN
@@ -621,7 +621,7 @@ BEGIN
     WHERE l.UserID = USP_Cutomerlog_dtl_Delete.UserID AND l.Customer_Id = USP_Cutomerlog_dtl_Delete.Customer_Id;
 END $$;
 
--- CustomerLogDelete calls this one with a branch-log row, whose Customer_Id column names the branch.
+-- BranchLogDelete calls this one with a branch-log row, whose Customer_Id column names the branch.
 CREATE PROCEDURE USP_Branchlog_dtl_Delete(userID integer, Customer_Id integer, OpType varchar)
 LANGUAGE plpgsql AS $$
 BEGIN

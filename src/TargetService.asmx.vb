@@ -271,8 +271,11 @@ Partial Public Class WovenService
                             End With
                         End If
                     End If
-                Catch ex As Exception
+                Catch ex As NullReferenceException
 
+                Catch ex As Exception
+                    sqlTran.Rollback()
+                    Return ex.Message
                 End Try
             End If
             sqlTran.Commit()

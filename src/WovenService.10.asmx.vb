@@ -427,6 +427,8 @@ Partial Public Class WovenService
         Catch ex As Exception
             sqlTran.Rollback()
             ApiConfig_Save = ex.Message
+        Finally
+            DisposeConnect()
         End Try
     End Function
 

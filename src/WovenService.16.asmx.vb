@@ -309,6 +309,8 @@ Partial Public Class WovenService
             FactoryRet = docXML
             Return FactoryRet
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
     <WebMethod(Description:="Factory Password to Update ")>
@@ -331,7 +333,9 @@ Partial Public Class WovenService
             SqlCmd = Nothing
             SqlParam = Nothing
         Catch ex As Exception
-            MsgBox(ex.ToString)
+            Return ex.Message
+        Finally
+            DisposeConnect()
         End Try
     End Function
 #End Region
@@ -356,6 +360,8 @@ Partial Public Class WovenService
             RepCompanyMst = docXML
             Return RepCompanyMst
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 #End Region

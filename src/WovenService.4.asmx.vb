@@ -54,7 +54,7 @@ Partial Public Class WovenService
             sqlTran.Commit()
             Return OutPut_Customer_Id
         Catch ex As Exception
-            sqlTran.Rollback()
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
             Return ex.Message
         Finally
             sqlCmd = Nothing
@@ -88,6 +88,8 @@ Partial Public Class WovenService
             DisposeConnect()
             CompanyLogoRetrieve = DS
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -115,6 +117,8 @@ Partial Public Class WovenService
             DisposeConnect()
             BannerLogoRetrieve = DS
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 
@@ -142,6 +146,8 @@ Partial Public Class WovenService
             DisposeConnect()
             ProductLogoRetrieve = DS
         Catch ex As Exception
+            DisposeConnect()
+            Throw
         End Try
     End Function
 

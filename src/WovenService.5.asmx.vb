@@ -271,7 +271,7 @@ Partial Public Class WovenService
             End If
             sqlTran.Commit()
 
-            If Photo(0) <> Nothing Then
+            If Photo IsNot Nothing AndAlso Photo.Length > 0 AndAlso Photo(0) <> Nothing Then
                 Dim imageBytes As Byte() = Photo
                 Dim apiUrl As String = String.Concat(ServerURL, i.ToString())
                 Dim request As HttpWebRequest = CType(WebRequest.Create(apiUrl), HttpWebRequest)

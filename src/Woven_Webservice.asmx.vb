@@ -394,10 +394,10 @@ Partial Public Class WovenService
 
 #End Region
 
-#Region "Branc Log Delete"
+#Region "Customer Log Delete"
 
-    <WebMethod(Description:="Branch Log Delete")>
-    Public Function BranchLogDelete(xmlDoc As System.Xml.XmlDocument) As String
+    <WebMethod(Description:="Customer Log Delete")>
+    Public Function CustomerLogDelete(xmlDoc As System.Xml.XmlDocument) As String
         Dim SSQL As String
         Dim Sqlcom As SqlCommand
         Dim sqlPar As SqlParameter = New SqlParameter
@@ -430,10 +430,10 @@ Partial Public Class WovenService
             End With
 
             sqlTran.Commit()
-            BranchLogDelete = SavID
+            CustomerLogDelete = SavID
         Catch ex As Exception
-            sqlTran.Rollback()
-            BranchLogDelete = ex.Message
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
+            CustomerLogDelete = ex.Message
         Finally
             Sqlcom = Nothing
             sqlPar = Nothing
@@ -444,10 +444,10 @@ Partial Public Class WovenService
 
 #End Region
 
-#Region "Customer Log Delete"
+#Region "Branch Log Delete"
 
-    <WebMethod(Description:="Customer Log Delete")>
-    Public Function CustomerLogDelete(xmlDoc As System.Xml.XmlDocument) As String
+    <WebMethod(Description:="Branch Log Delete")>
+    Public Function BranchLogDelete(xmlDoc As System.Xml.XmlDocument) As String
         Dim SSQL As String
         Dim Sqlcom As SqlCommand
         Dim sqlPar As SqlParameter = New SqlParameter
@@ -479,10 +479,10 @@ Partial Public Class WovenService
 
             End With
             sqlTran.Commit()
-            CustomerLogDelete = SavID
+            BranchLogDelete = SavID
         Catch ex As Exception
-            sqlTran.Rollback()
-            CustomerLogDelete = ex.Message
+            If sqlTran IsNot Nothing Then sqlTran.Rollback()
+            BranchLogDelete = ex.Message
         Finally
             Sqlcom = Nothing
             sqlPar = Nothing

@@ -57,12 +57,13 @@ Public Class Masters2Tests
     End Sub
 
     <Fact>
-    Public Sub CustomerSaveKeepsTheCustomerAndItsGoodBillWhenALaterOpeningBillFails()
+    Public Sub CustomerSaveWithAFailingOpeningBillAnswersTheErrorAndStoresNothing()
         Dim t = Tag()
-        Dim id = Soap.Text("CustomerSave", "xmlDoc", Soap.Doc("TBS_CUSTOMER_MST", Cells(Customer, "Customer_Name=" & t),
-            "TBS_OPEN_DTL", Cells(OpenBill), "TBS_OPEN_DTL", Cells(OpenBill, "BillNo=" & New String("X"c, 300))), "TotAmt", 30)
-        Assert.Equal(t, Soap.Col(Row("select * from TBS_CUSTOMER_MST where Customer_Id = " & id), "Customer_Name"))
-        Assert.Equal({"OB-1"}, Soap.Query("select * from TBS_OPEN_DTL where CustomerId = " & id).Select(Function(b) Soap.Col(b, "BillNo")))
+        Dim answer = Soap.Text("CustomerSave", "xmlDoc", Soap.Doc("TBS_CUSTOMER_MST", Cells(Customer, "Customer_Name=" & t),
+            "TBS_OPEN_DTL", Cells(OpenBill, "BillNo=" & t), "TBS_OPEN_DTL", Cells(OpenBill, "BillNo=" & New String("X"c, 300))), "TotAmt", 30)
+        Assert.Contains("too long", answer)
+        Assert.Null(Row("select * from TBS_CUSTOMER_MST where Customer_Name = '" & t & "'"))
+        Assert.Null(Row("select * from TBS_OPEN_DTL where BillNo = '" & t & "'"))
     End Sub
 
     <Fact>
@@ -109,6 +110,11 @@ Public Class Masters2Tests
         Assert.Equal(12.5D, Num(stored, "Margin"))
         Assert.Equal("2", Soap.Col(stored, "WarrantyYears"))
         Assert.Equal(t, Soap.Col(stored, "Product_Details_Description"))
+
+        ' A product without a photo is saved and answers its id.
+        id = Soap.Text("ProductDetailsSave", "xmlDoc", Soap.Doc("TBS_Product_Details_MST", Cells(Product, "Product_Details_Description=N" & t)),
+            "Photo", New Byte() {})
+        Assert.Equal("N" & t, Soap.Col(Row("select * from TBS_Product_Details_MST where Product_Details_Id = " & CInt(id)), "Product_Details_Description"))
     End Sub
 
     <Fact>
@@ -162,7 +168,8 @@ Public Class Masters2Tests
     Public Sub FactoryPasswordUpdateChangesThePasswordThatFactoryRetReads()
         Dim t = Tag()
         Dim id = Soap.Col(Row("insert into TBS_FACTORY_MST (FactoryName, Password) values ('" & t & "', 'old') returning FactoryId"), "FactoryId")
-        Assert.Null(Soap.Text("FactoryPasswordUpdate", "lngFactoryId", id, "StrPassword", "new " & t))
+        Soap.ClosesItsConnections(Sub() Assert.Null(Soap.Text("FactoryPasswordUpdate", "lngFactoryId", id, "StrPassword", "new " & t)))
+        Assert.Contains("too long", Soap.Text("FactoryPasswordUpdate", "lngFactoryId", id, "StrPassword", New String("p"c, 120)))
         Dim factory = Soap.Call("FactoryRet", "lngFactoryId", id).Descendants("Table").Single()
         Assert.Equal(t, Soap.Col(factory, "FactoryName"))
         Assert.Equal("new " & t, Soap.Col(factory, "Password"))
@@ -189,7 +196,7 @@ Public Class Masters2Tests
         Dim id = Soap.Text("ApiConfig_Save", "xmlDoc", Soap.Doc("TblApiConfig", Cells(config)))
         Assert.True(CInt(id) > 0, id)
         Assert.Equal("id1", Soap.Col(Row("select * from TblApiConfig where AId = " & id), "APIId"))
-        Assert.Equal(id, Soap.Text("ApiConfig_Save", "xmlDoc", Soap.Doc("TblApiConfig", Cells(config, "APIId=id2|AId=" & id & "|Optype=Edit"))))
+        Soap.ClosesItsConnections(Sub() Assert.Equal(id, Soap.Text("ApiConfig_Save", "xmlDoc", Soap.Doc("TblApiConfig", Cells(config, "APIId=id2|AId=" & id & "|Optype=Edit")))))
         Dim stored = Row("select * from TblApiConfig where AId = " & id)
         Assert.Equal("id2", Soap.Col(stored, "APIId"))
         Assert.Equal("Sandbox", Soap.Col(stored, "Productiontype"))
@@ -296,16 +303,16 @@ Public Class Masters2Tests
         Assert.Equal({"13", "21"}, Soap.Query(branches).Select(Function(r) Soap.Col(r, "Branch_Id")))
     End Sub
 
-    ' As written, BranchLogDelete takes a customer-log row and CustomerLogDelete a branch-log row.
+    ' CustomerLogDelete takes a customer-log row, BranchLogDelete a branch-log row whose Customer_Id names the branch.
     <Fact>
-    Public Sub BranchLogDeleteRemovesACustomerAndCustomerLogDeleteABranchFromTheUser()
+    Public Sub CustomerLogDeleteRemovesACustomerAndBranchLogDeleteABranchFromTheUser()
         Dim user = Unique()
         Soap.Query("insert into tbl_CustomerLog_dtl (UserID, Customer_Id) values (" & user & ", 5), (" & user & ", 6) returning UserID")
         Soap.Query("insert into tbl_BranchLog_dtl (UserID, Company_Id, Branch_Id) values (" & user & ", 1, 11), (" & user & ", 1, 12) " &
             "returning UserID")
-        Assert.Equal("0", Soap.Text("BranchLogDelete", "xmlDoc", Soap.Doc("tbl_CustomerLog_dtl", {"UserID", user, "Customer_Id", 5, "OpType", "Delete"})))
+        Assert.Equal("0", Soap.Text("CustomerLogDelete", "xmlDoc", Soap.Doc("tbl_CustomerLog_dtl", {"UserID", user, "Customer_Id", 5, "OpType", "Delete"})))
         Assert.Equal({"6"}, Soap.Query("select * from tbl_CustomerLog_dtl where UserID = " & user).Select(Function(r) Soap.Col(r, "Customer_Id")))
-        Assert.Equal("0", Soap.Text("CustomerLogDelete", "xmlDoc", Soap.Doc("tbl_BranchLog_dtl", {"userID", user, "Customer_Id", 12, "OpType", "Delete"})))
+        Assert.Equal("0", Soap.Text("BranchLogDelete", "xmlDoc", Soap.Doc("tbl_BranchLog_dtl", {"userID", user, "Customer_Id", 12, "OpType", "Delete"})))
         Assert.Equal({"11"}, Soap.Query("select * from tbl_BranchLog_dtl where UserID = " & user).Select(Function(r) Soap.Col(r, "Branch_Id")))
     End Sub
 End Class
