@@ -185,7 +185,8 @@ Partial Public Class WovenService
 
                         End If
                     Catch ex As Exception
-
+                        sqlTran.Rollback()
+                        Return ex.Message
                     End Try
                     'Serial No header
                     Try

@@ -95,20 +95,20 @@ Public Class PurchaseTests
     End Sub
 
     <Fact>
-    Public Sub PurchaseReceiptEditIsStoredWhenDeleteNosHoldsANonNumber()
+    Public Sub PurchaseReceiptEditWhoseSerialDeleteFailsAnswersTheErrorAndStoresNothing()
         Dim t = Tag()
         Dim id = Soap.Text("POReceiptSave", "xmlDoc", Soap.Doc("TBS_PURCHASE_RECEIPT_HEADER", Cells(GrnHeader, Stamp, "Remarks=" & t),
             "TBS_PURCHASE_RECEIPT_DETAIL", Cells(GrnDetail), "TblSerialNoHdr", Cells(Serial, "SerialNo=A" & t)), "DeleteNos", "")
         Dim keep = Soap.Col(Row("select * from TblSerialNoHdr where GRNId = " & id), "SerialId")
 
-        ' The failing DELETE of the serials is undone alone; the header, detail and new serial are stored.
-        Assert.Equal(id, Soap.Text("POReceiptSave", "xmlDoc", Soap.Doc("TBS_PURCHASE_RECEIPT_HEADER",
+        ' A DeleteNos that the DELETE of the serials can't read fails the edit: the error is the answer, the receipt stays as it was.
+        Assert.Contains("integer", Soap.Text("POReceiptSave", "xmlDoc", Soap.Doc("TBS_PURCHASE_RECEIPT_HEADER",
             Cells(GrnHeader, Stamp, "Remarks=edited " & t & "|PO_Receipt_Id=" & id & "|OpType=Edit"),
             "TBS_PURCHASE_RECEIPT_DETAIL", Cells(GrnDetail, "Received_Quantity=3|OpType=Edit"),
-            "TblSerialNoHdr", Cells(Serial, "SerialNo=C" & t)), "DeleteNos", keep & ","))
-        Assert.Equal("edited " & t, Soap.Col(Row("select * from TBS_PURCHASE_RECEIPT_HEADER where PO_Receipt_Id = " & id), "Remarks"))
-        Assert.Equal(3D, Num(Row("select * from TBS_PURCHASE_RECEIPT_DETAIL where PO_Receipt_Id = " & id), "Received_Quantity"))
-        Assert.Equal({"A" & t, "C" & t}, Soap.Query("select * from TblSerialNoHdr where GRNId = " & id & " order by SerialNo").Select(Function(s) Soap.Col(s, "SerialNo")))
+            "TblSerialNoHdr", Cells(Serial, "SerialNo=C" & t)), "DeleteNos", keep & ",x"))
+        Assert.Equal(t, Soap.Col(Row("select * from TBS_PURCHASE_RECEIPT_HEADER where PO_Receipt_Id = " & id), "Remarks"))
+        Assert.Equal(2D, Num(Row("select * from TBS_PURCHASE_RECEIPT_DETAIL where PO_Receipt_Id = " & id), "Received_Quantity"))
+        Assert.Equal({"A" & t}, Soap.Query("select * from TblSerialNoHdr where GRNId = " & id & " order by SerialNo").Select(Function(s) Soap.Col(s, "SerialNo")))
     End Sub
 
     <Fact>
