@@ -273,6 +273,7 @@ Partial Public Class WovenService
             Catch ex As Exception
                 DisposeConnect()
                 Qry = ""
+                Return ex.Message
             End Try
             DisposeConnect()
             Qry = ""
