@@ -60,7 +60,8 @@ Public Class ImportsTests
         Assert.Equal(Soap.Col(p, "Category_Id"), Soap.Col(products(1), "Category_Id"))
 
         Dim stock = Soap.Query("select * from TBS_Branch_Wise_Opening_Balance where Product_Id in (" &
-            Soap.Col(p, "Product_Details_Id") & ", " & Soap.Col(products(1), "Product_Details_Id") & ")").Single()
+            Soap.Col(p, "Product_Details_Id") & ", " & Soap.Col(products(1), "Product_Details_Id") &
+            ") and Company_Id = " & Company).Single()
         Assert.Equal(Soap.Col(p, "Product_Details_Id"), Soap.Col(stock, "Product_Id"))
         Assert.Equal(5D, Num(stock, "Opening_Balance"))
         Assert.Equal("2026-2027", Soap.Col(stock, "FinancialYear"))
