@@ -88,6 +88,12 @@ Public Class PurchaseTests
         Assert.Equal({"A2" & t, "C" & t}, serials.Select(Function(s) Soap.Col(s, "SerialNo")))
         Assert.Equal(keep, Soap.Col(serials(0), "SerialId"))
 
+        ' DeleteNos with a trailing comma: its empty entry is 0, as SQL Server converts it; A2 stays, C goes.
+        Assert.Equal(id, Soap.Text("POReceiptSave", "xmlDoc", Soap.Doc("TBS_PURCHASE_RECEIPT_HEADER",
+            Cells(GrnHeader, Stamp, "Remarks=again " & t & "|PO_Receipt_Id=" & id & "|OpType=Edit")), "DeleteNos", keep & ","))
+        Assert.Equal("again " & t, Soap.Col(Row("select * from TBS_PURCHASE_RECEIPT_HEADER where PO_Receipt_Id = " & id), "Remarks"))
+        Assert.Equal({keep}, Soap.Query("select * from TblSerialNoHdr where GRNId = " & id).Select(Function(s) Soap.Col(s, "SerialId")))
+
         Assert.Null(Soap.Text("POReceiptDelete", "PO_Receipt_Id", id))
         Assert.Empty(Soap.Query("select PO_Receipt_Id from TBS_PURCHASE_RECEIPT_HEADER where PO_Receipt_Id = " & id))
         Assert.Empty(Soap.Query("select PO_Receipt_Id from TBS_PURCHASE_RECEIPT_DETAIL where PO_Receipt_Id = " & id))
@@ -102,7 +108,7 @@ Public Class PurchaseTests
         Dim keep = Soap.Col(Row("select * from TblSerialNoHdr where GRNId = " & id), "SerialId")
 
         ' A DeleteNos that the DELETE of the serials can't read fails the edit: the error is the answer, the receipt stays as it was.
-        Assert.Contains("integer", Soap.Text("POReceiptSave", "xmlDoc", Soap.Doc("TBS_PURCHASE_RECEIPT_HEADER",
+        Assert.Contains("'x' to data type int", Soap.Text("POReceiptSave", "xmlDoc", Soap.Doc("TBS_PURCHASE_RECEIPT_HEADER",
             Cells(GrnHeader, Stamp, "Remarks=edited " & t & "|PO_Receipt_Id=" & id & "|OpType=Edit"),
             "TBS_PURCHASE_RECEIPT_DETAIL", Cells(GrnDetail, "Received_Quantity=3|OpType=Edit"),
             "TblSerialNoHdr", Cells(Serial, "SerialNo=C" & t)), "DeleteNos", keep & ",x"))

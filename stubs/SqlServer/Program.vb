@@ -9,7 +9,8 @@
 '               as COLMETADATA/ROW/DONE, the last DONE carries the rows changed. The one exception:
 '               BACKUP DATABASE <db> TO DISK = '<file>' writes <file> with pg_dump (backslashes in
 '               the path are folder separators).
-'   RPC         sp_executesql runs its text with the @names bound as parameters. Any other name calls
+'   RPC         sp_executesql runs its text with the @names bound as parameters, each value converted
+'               to the type PostgreSQL gives that parameter in the text. Any other name calls
 '               the routine of that name in schema public (names of routines and parameters match
 '               without case and trailing spaces, @ dropped; values are converted to the declared
 '               types as SQL Server converts implicitly). A PROCEDURE runs with CALL and its INOUT
@@ -278,19 +279,22 @@ Public Class Session
         Next
     End Sub
 
-    ''' <summary>sp_executesql: statement, declarations, then the values, bound by name.</summary>
+    ''' <summary>sp_executesql: statement, declarations, then the values, bound by name, each converted as SQL
+    ''' Server converts implicitly to the type that PostgreSQL gives its parameter in the statement.</summary>
     Private Sub ExecuteSql(c As RpcCall, more As Boolean)
         If c.Params.Count = 0 Then Throw New SqlServerError("Procedure expects parameter '@statement', which was not supplied.", 201)
         Using cmd = Command(Conv.ToText(c.Params(0).Value))
+            Dim types As New Dictionary(Of String, String)
+            If c.Params.Count > 2 Then
+                NpgsqlCommandBuilder.DeriveParameters(cmd)
+                For Each d As NpgsqlParameter In cmd.Parameters
+                    types(Key(d.ParameterName)) = d.DataTypeName
+                Next
+                cmd.Parameters.Clear()
+            End If
             For Each p In c.Params.Skip(2)
-                Dim np As New NpgsqlParameter(p.Name.TrimStart("@"c), If(p.Value, DBNull.Value))
-                If TypeOf p.Value Is String OrElse TypeOf p.Value Is DBNull Then
-                    np.NpgsqlDbType = NpgsqlTypes.NpgsqlDbType.Unknown
-                ElseIf TypeOf p.Value Is DateTime Then
-                    np.Value = DateTime.SpecifyKind(CDate(p.Value), DateTimeKind.Unspecified)
-                ElseIf TypeOf p.Value Is DateTimeOffset Then
-                    np.Value = CType(p.Value, DateTimeOffset).UtcDateTime
-                End If
+                Dim np = Pg.ToParameter(p.Value, If(types.ContainsKey(p.Key), types(p.Key), "text"))
+                np.ParameterName = p.Name.TrimStart("@"c)
                 cmd.Parameters.Add(np)
             Next
             Dim changed = Pg.SendResults(_w, cmd, True)
