@@ -100,7 +100,6 @@ Partial Public Class WovenService
     <WebMethod()> _
     Function EcecuteProcedure(ByVal ProcedureName As String, ByRef Parameters As SqlParameter()) As String
         Dim SqlCmd As New SqlCommand
-        Dim param As New SqlParameter
         Try
             MakeConnect()
             With SqlCmd
@@ -147,7 +146,6 @@ Partial Public Class WovenService
     <WebMethod()> _
     Function ExecuteProcedure(ByVal ProcedureName As String, ByRef Parameters As SqlParameter()) As String
         Dim SqlCmd As New SqlCommand
-        Dim param As New SqlParameter
         Try
             MakeConnect()
             With SqlCmd
@@ -208,7 +206,7 @@ Partial Public Class WovenService
     Public Function customerContractdetailsave(ByVal xmlDoc As XmlDocument) As String
         Dim SqlCmd As SqlCommand
         Dim param As New SqlParameter
-        Dim ContractDs As New DataSet, i, ContractId As Long
+        Dim ContractDs As New DataSet, ContractId As Long
         ContractDs = cnvtToDs(xmlDoc)
         Try
 
@@ -273,7 +271,6 @@ Partial Public Class WovenService
     <WebMethod()> _
     Function EcecuteQuery(ByVal Query As String, ByRef Parameters As SqlParameter()) As String
         Dim SqlCmd As New SqlCommand
-        Dim param As New SqlParameter
 
         Try
             MakeConnect()
@@ -307,7 +304,6 @@ Partial Public Class WovenService
     <WebMethod()> _
     Function ExecuteNonQuery(ByVal Query As String) As String
         Dim SqlCmd As New SqlCommand
-        Dim param As New SqlParameter
         Dim result As String = ""
         Try
             MakeConnect()
@@ -333,12 +329,10 @@ Partial Public Class WovenService
     <WebMethod()> _
     Function FillDatasetFromQuery(ByVal Query As String, ByRef Parameters As SqlParameter()) As XmlDocument
         Dim SqlCmd As SqlCommand
-        Dim param As New SqlParameter, i As Long
         DS = New DataSet
         MakeConnect()
         Try
             SqlCmd = New SqlCommand
-            param = New SqlParameter()
 
             With SqlCmd
                 .Connection = SqlCon
@@ -354,10 +348,8 @@ Partial Public Class WovenService
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
             SqlDataAdap.Fill(DS)
             DisposeConnect()
-            Dim xmldoc As New XmlDocument
-            xmldoc = GetXMLDoc(DS)
             Parameters = Nothing
-            Return xmldoc
+            Return GetXMLDoc(DS)
         Catch ex As Exception
             DisposeConnect()
 
@@ -368,10 +360,8 @@ Partial Public Class WovenService
                 Drow("Message") = ex.Message
                 Dt.Rows.Add(Drow)
                 DS.Tables.Add(Dt)
-                Dim xmldoc As New XmlDocument
-                xmldoc = GetXMLDoc(DS)
                 Parameters = Nothing
-                Return xmldoc
+                Return GetXMLDoc(DS)
             Catch ex1 As Exception
 
             End Try
@@ -384,13 +374,11 @@ Partial Public Class WovenService
     <WebMethod()> _
     Function ReturnDatasetFromProcedure(ByVal ProcedureName As String, ByRef Parameters As SqlParameter()) As DataSet
         Dim SqlCmd As SqlCommand
-        Dim param As New SqlParameter, i As Long
         Dim adp As SqlDataAdapter
         Dim ResultDs As New DataSet
         MakeConnect()
         Try
             SqlCmd = New SqlCommand
-            param = New SqlParameter()
 
             With SqlCmd
                 .Connection = SqlCon
@@ -407,11 +395,9 @@ Partial Public Class WovenService
             adp = New SqlDataAdapter(SqlCmd)
             adp.Fill(ResultDs)
             DisposeConnect()
-            Dim returnDS As New DataSet
-            returnDS = ResultDs
 
             Parameters = Nothing
-            Return returnDS
+            Return ResultDs
         Catch ex As Exception
             DisposeConnect()
             Dim Dt As New DataTable("Error")
@@ -435,13 +421,11 @@ Partial Public Class WovenService
     <WebMethod()> _
     Function FillDatasetFromProcedure(ByVal ProcedureName As String, ByRef Parameters As SqlParameter()) As XmlDocument
         Dim SqlCmd As SqlCommand
-        Dim param As New SqlParameter, i As Long
         Dim adp As SqlDataAdapter
         Dim ResultDs As New DataSet
         MakeConnect()
         Try
             SqlCmd = New SqlCommand
-            param = New SqlParameter()
 
             With SqlCmd
                 .Connection = SqlCon
@@ -460,10 +444,8 @@ Partial Public Class WovenService
             adp = New SqlDataAdapter(SqlCmd)
             adp.Fill(ResultDs)
             DisposeConnect()
-            Dim xmldoc As New XmlDocument
-            xmldoc = GetXMLDoc(ResultDs)
             Parameters = Nothing
-            Return xmldoc
+            Return GetXMLDoc(ResultDs)
         Catch ex As Exception
             DisposeConnect()
             Dim Dt As New DataTable("Error")
@@ -474,9 +456,7 @@ Partial Public Class WovenService
                 Dt.Rows.Add(Drow)
                 ResultDs.Tables.Add(Dt)
                 Parameters = Nothing
-                Dim xmldoc As New XmlDocument
-                xmldoc = GetXMLDoc(ResultDs)
-                Return xmldoc
+                Return GetXMLDoc(ResultDs)
             Catch ex1 As Exception
 
             End Try
@@ -490,13 +470,11 @@ Partial Public Class WovenService
     <WebMethod()> _
     Function FillDatasetFromProcedure_DS(ByVal ProcedureName As String, ByRef Parameters As SqlParameter()) As DataSet
         Dim SqlCmd As SqlCommand
-        Dim param As New SqlParameter, i As Long
         Dim adp As SqlDataAdapter
         Dim ResultDs As New DataSet
         MakeConnect()
         Try
             SqlCmd = New SqlCommand
-            param = New SqlParameter()
 
             With SqlCmd
                 .Connection = SqlCon
@@ -513,10 +491,8 @@ Partial Public Class WovenService
             adp = New SqlDataAdapter(SqlCmd)
             adp.Fill(ResultDs)
             DisposeConnect()
-            Dim ReturnDS As New DataSet
-            ReturnDS = ResultDs
             Parameters = Nothing
-            Return ReturnDS
+            Return ResultDs
         Catch ex As Exception
             DisposeConnect()
             Dim Dt As New DataTable("Error")

@@ -5,12 +5,12 @@ Imports Newtonsoft.Json.Linq
 
 
 Module modCommon
-    Private obj As WovenService = New WovenService()
+    Private Service As WovenService = New WovenService()
 
     ''' <summary>
     ''' These run once, when the module is first used, and all requests share the values.
     ''' </summary>
-    Public Gen_Reqd_Roundoff As String = obj.GET_DecimalParameters("Decimal")
+    Public Gen_Reqd_Roundoff As String = Service.GET_DecimalParameters("Decimal")
     ''' <summary>
     ''' Digits outside 0 to 10 match no case, so the format comes back as Nothing.
     ''' </summary>
@@ -28,14 +28,12 @@ Module modCommon
         Dim Dtable As DataTable
         Dim Drow As DataRow
         Dim i As Long
-        Dim CheckData As String
         If xdoc.DocumentElement.HasChildNodes Then
             For Each xNode1 In xdoc.DocumentElement.ChildNodes
                 ' A new table starts at the first element of each name; later elements of that
                 ' name add rows to it, wherever they stand.
                 If Not cnvtToDs.Tables.Contains(xNode1.Name) Then
-                    CheckData = xNode1.Name
-                    Dtable = New DataTable(CheckData)
+                    Dtable = New DataTable(xNode1.Name)
                     ' Columns come from the first element of each name, so later elements may only
                     ' use child names that element had.
                     Drow = Dtable.NewRow()
