@@ -27,9 +27,9 @@ Partial Public Class WovenService
         Dim ds As New DataSet
         ds = cnvtToDs(xmlDoc)
         Dim i As Integer
-        Dim CashId As Long
-        Dim ConfirmId As Long
-        Dim serialid As Long
+        Dim ReturnId As Long
+        Dim HeaderIndex As Long
+        Dim WareHouseId As Long
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
@@ -43,7 +43,7 @@ Partial Public Class WovenService
                     .CommandText = "USP_BranchReturn_Save"
                     .Transaction = sqlTran
                 End With
-                With ds.Tables("TBS_Branch_Trans_Header").Rows(ConfirmId)
+                With ds.Tables("TBS_Branch_Trans_Header").Rows(HeaderIndex)
                     Param = cmd.Parameters.Add("@Branch_Id", Val(.Item("Branch_Id")))
                     Param = cmd.Parameters.Add("@Mtr_No", Val(.Item("Mtr_No")))
                     Param = cmd.Parameters.Add("@Mtr_Date", Trim(.Item("Mtr_Date")))
@@ -57,15 +57,15 @@ Partial Public Class WovenService
                     Param = cmd.Parameters.Add("@Modified_on", Trim(.Item("Modified_on")))
                     Param = cmd.Parameters.Add("@OpType", Trim(.Item("OpType")))
                     Param = cmd.Parameters.Add("@WareHouse_Id", Val(.Item("WareHouse_Id")))
-                    serialid = Val(.Item("WareHouse_Id"))
+                    WareHouseId = Val(.Item("WareHouse_Id"))
                     Param = cmd.Parameters.Add("@Return_Id", Val(.Item("Return_Id")))
                     Param.Direction = ParameterDirection.InputOutput
                     Param.DbType = DbType.Int32
                     cmd.ExecuteNonQuery()
                     If Trim(.Item("OpType")) = "New" Then
-                        CashId = Param.Value
+                        ReturnId = Param.Value
                     Else
-                        CashId = Val(.Item("Return_Id"))
+                        ReturnId = Val(.Item("Return_Id"))
                     End If
                 End With
                 Try
@@ -78,7 +78,7 @@ Partial Public Class WovenService
                                 cmd.CommandText = "USP_BranchReturn_Details"
                                 cmd.CommandType = CommandType.StoredProcedure
                                 cmd.Transaction = sqlTran
-                                Param = cmd.Parameters.Add("@Return_Id", Val(CashId))
+                                Param = cmd.Parameters.Add("@Return_Id", Val(ReturnId))
                                 Param = cmd.Parameters.Add("@Product_Id", Val(.Rows(i)("Product_Id")))
                                 Param = cmd.Parameters.Add("@UOM_Id", Val(.Rows(i)("UOM_Id")))
                                 Param = cmd.Parameters.Add("@Snd_UOM", Val(.Rows(i)("Snd_UOM")))
@@ -109,7 +109,7 @@ Partial Public Class WovenService
                                 cmd.Transaction = sqlTran
                                 Param = cmd.Parameters.Add("@SerialId", Val(.Rows(i)("SerialId")))
                                 Param = cmd.Parameters.Add("@ProductId", Val(.Rows(i)("ProductId")))
-                                Param = cmd.Parameters.Add("@WareHouseId", Val(serialid))
+                                Param = cmd.Parameters.Add("@WareHouseId", Val(WareHouseId))
                                 Param = cmd.Parameters.Add("@BranchId", Val(.Rows(i)("BranchId")))
                                 cmd.ExecuteNonQuery()
                             Next
@@ -130,11 +130,11 @@ Partial Public Class WovenService
                                     cmd.CommandText = "Usp_Branch_Transfer_save"
                                     cmd.CommandType = CommandType.StoredProcedure
                                     cmd.Transaction = sqlTran
-                                    Param = cmd.Parameters.Add("@TransferId", Val(CashId))
+                                    Param = cmd.Parameters.Add("@TransferId", Val(ReturnId))
                                     Param = cmd.Parameters.Add("@SerialId", Val(.Rows(i)("SerialId")))
                                     Param = cmd.Parameters.Add("@ProductId", Val(.Rows(i)("ProductId")))
                                     Param = cmd.Parameters.Add("@BranchId", Val(.Rows(i)("BranchId")))
-                                    Param = cmd.Parameters.Add("@WareHouseId", Val(serialid))
+                                    Param = cmd.Parameters.Add("@WareHouseId", Val(WareHouseId))
                                     Param = cmd.Parameters.Add("@Transfered", Trim("Y"))
                                     cmd.ExecuteNonQuery()
                                 Next
@@ -146,7 +146,7 @@ Partial Public Class WovenService
                 End If
             End If
             sqlTran.Commit()
-            Return CashId
+            Return ReturnId
         Catch Sqlex As SqlException
             sqlTran.Rollback()
             Return Sqlex.Message
