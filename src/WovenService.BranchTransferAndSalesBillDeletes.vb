@@ -135,7 +135,7 @@ Partial Public Class WovenService
                                     Param = cmd.Parameters.Add("@ProductId", Val(.Rows(i)("ProductId")))
                                     Param = cmd.Parameters.Add("@BranchId", Val(.Rows(i)("BranchId")))
                                     Param = cmd.Parameters.Add("@WareHouseId", Val(WareHouseId))
-                                    Param = cmd.Parameters.Add("@Transfered", Trim("Y"))
+                                    Param = cmd.Parameters.Add("@Transfered", "Y")
                                     cmd.ExecuteNonQuery()
                                 Next
 
