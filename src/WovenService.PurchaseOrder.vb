@@ -186,18 +186,18 @@ Partial Public Class WovenService
 Public Function BillPaymentSave(ByVal xmlDoc As XmlDocument) As String
         Dim POsqlCmd As SqlCommand
         Dim Sparam As New SqlParameter
-        Dim POId As Long
-        Dim PODetailDs As New DataSet
+        Dim BillPaymentId As Long
+        Dim BillPaymentDs As New DataSet
         Dim PODetailRow As DataRow
         Dim i As Integer
         '============================================================================
-        Dim POIndex As Long
+        Dim HeaderIndex As Long
         '============================================================================
-        PODetailDs = cnvtToDs(xmlDoc)
+        BillPaymentDs = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
-            If Not PODetailDs.Tables.Count = 0 Then
+            If Not BillPaymentDs.Tables.Count = 0 Then
                 '--------------------------------- Open Save -----------------------------------
                 POsqlCmd = New SqlCommand
                 Sparam = New SqlParameter
@@ -207,8 +207,8 @@ Public Function BillPaymentSave(ByVal xmlDoc As XmlDocument) As String
                     .CommandText = "USP_Bill_Payment_Header_Save"
                     .Transaction = sqlTran
                 End With
-                With PODetailDs.Tables("TBS_Bill_Payment_Header")
-                    PODetailRow = .Rows.Item(POIndex)
+                With BillPaymentDs.Tables("TBS_Bill_Payment_Header")
+                    PODetailRow = .Rows.Item(HeaderIndex)
                     Sparam = POsqlCmd.Parameters.Add("@Bill_Payment_No", Val(PODetailRow("Bill_Payment_No")))
                     Sparam = POsqlCmd.Parameters.Add("@Bill_Payment_Date", Trim(PODetailRow("Bill_Payment_Date")))
                     Sparam = POsqlCmd.Parameters.Add("@Company_Id", Val(PODetailRow("Company_Id")))
@@ -240,17 +240,17 @@ Public Function BillPaymentSave(ByVal xmlDoc As XmlDocument) As String
                 POsqlCmd.ExecuteNonQuery()
 
                 If Trim(PODetailRow("OpType")) = "New" Then
-                    POId = Sparam.Value
+                    BillPaymentId = Sparam.Value
                 Else
-                    POId = Val(PODetailRow("Bill_Payment_Id"))
+                    BillPaymentId = Val(PODetailRow("Bill_Payment_Id"))
 
                 End If
 
                 PODetailRow = Nothing
                 '--------------------------------- Detail Save -----------------------------------
                 Try
-                    If Not PODetailDs.Tables("TBS_Bill_Payment_Detail").Rows.Count = 0 Then
-                        With PODetailDs.Tables("TBS_Bill_Payment_Detail")
+                    If Not BillPaymentDs.Tables("TBS_Bill_Payment_Detail").Rows.Count = 0 Then
+                        With BillPaymentDs.Tables("TBS_Bill_Payment_Detail")
                             For i = 0 To .Rows.Count - 1
                                 POsqlCmd = New SqlCommand
                                 Sparam = New SqlParameter
@@ -258,7 +258,7 @@ Public Function BillPaymentSave(ByVal xmlDoc As XmlDocument) As String
                                 POsqlCmd.CommandText = "USP_Bill_Payment_Detail_Save"
                                 POsqlCmd.CommandType = CommandType.StoredProcedure
                                 POsqlCmd.Transaction = sqlTran
-                                Sparam = POsqlCmd.Parameters.Add("@Bill_Payment_Id", Val(POId))
+                                Sparam = POsqlCmd.Parameters.Add("@Bill_Payment_Id", Val(BillPaymentId))
                                 Sparam = POsqlCmd.Parameters.Add("@Ledger_id", Val(.Rows(i)("Ledger_id")))
                                 Sparam = POsqlCmd.Parameters.Add("@PO_Receipt_Id", Val(.Rows(i)("PO_Receipt_Id")))
                                 Sparam = POsqlCmd.Parameters.Add("@JVDtlId", Val(.Rows(i)("JVDtlId")))
@@ -282,7 +282,7 @@ Public Function BillPaymentSave(ByVal xmlDoc As XmlDocument) As String
 
             '-------------------------------- Commit --------------------------------------
             sqlTran.Commit()
-            Return (POId)
+            Return (BillPaymentId)
 
         Catch ex As SqlException
             sqlTran.Rollback()
