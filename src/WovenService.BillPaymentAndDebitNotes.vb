@@ -70,13 +70,13 @@ Partial Public Class WovenService
         Dim j As Integer
         Dim sqlComm As SqlCommand
         Dim sqlParam As SqlParameter = New SqlParameter
-        Dim dsHSetting As New DataSet
-        dsHSetting = cnvtToDs(xmlDoc)
+        Dim dsSave As New DataSet
+        dsSave = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
 
-            If dsHSetting.Tables.Count <> 0 Then
+            If dsSave.Tables.Count <> 0 Then
 
                 sqlComm = New SqlCommand
                 sqlParam = New SqlParameter
@@ -88,7 +88,7 @@ Partial Public Class WovenService
                     .Transaction = sqlTran
                 End With
 
-                With dsHSetting.Tables("TBS_Debit_Note_Header").Rows(i)
+                With dsSave.Tables("TBS_Debit_Note_Header").Rows(i)
                     sqlParam = sqlComm.Parameters.Add("@Debit_Note_No", Val(.Item("Debit_Note_No")))
                     sqlParam = sqlComm.Parameters.Add("@Debit_Note_Date", Trim(.Item("Debit_Note_Date")))
                     sqlParam = sqlComm.Parameters.Add("@Company_Id", Val(.Item("Company_Id")))
@@ -117,8 +117,8 @@ Partial Public Class WovenService
                 End With
 
                 Try
-                    If dsHSetting.Tables("TBS_Debit_Note_Detail").Rows.Count <> 0 Then
-                        With dsHSetting.Tables("TBS_Debit_Note_Detail")
+                    If dsSave.Tables("TBS_Debit_Note_Detail").Rows.Count <> 0 Then
+                        With dsSave.Tables("TBS_Debit_Note_Detail")
                             For j = 0 To .Rows.Count - 1
                                 sqlComm = New SqlCommand
                                 sqlParam = New SqlParameter
