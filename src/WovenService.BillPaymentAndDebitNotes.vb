@@ -25,7 +25,6 @@ Partial Public Class WovenService
 
         Dim sqlComm As SqlCommand
         Dim sqlParam As SqlParameter = New SqlParameter
-        Dim ln As Integer
 
         Try
 
@@ -166,7 +165,6 @@ Partial Public Class WovenService
 
         Dim sqlComm As SqlCommand
         Dim sqlParam As SqlParameter = New SqlParameter
-        Dim ln As Integer
 
         Try
 
