@@ -15,8 +15,6 @@ Partial Public Class WovenService
         Dim dt1 As System.Data.DataTable
 
         Dim Cntrow As Integer
-        Dim l As Long
-        Dim i_Value As Long
         Dim DsXml As New DataSet
         DsXml = cnvtToDs(xmlDoc)
         Try
@@ -180,7 +178,6 @@ Partial Public Class WovenService
     Public Function TermsAndConditionDelete(ByVal TermsAndCondition_Id As Long) As String
         Dim SqlCmd As SqlCommand
         Dim Sqlpara As New SqlParameter
-        Dim i As Integer
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -217,7 +214,6 @@ Partial Public Class WovenService
     Public Function AgeingSlabDelete(ByVal slabType As String, ByVal gblcomp As Double) As String
         Dim SqlCmd As SqlCommand
         Dim Sqlpara As New SqlParameter
-        Dim i As Integer
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
@@ -259,7 +255,6 @@ Partial Public Class WovenService
 
         Dim Cntrow As Integer
         Dim l As Long
-        Dim i_Value As Long
         Dim DsXml As New DataSet
         DsXml = cnvtToDs(xmlDoc)
 
@@ -368,8 +363,6 @@ Partial Public Class WovenService
         Dim dt1 As System.Data.DataTable
 
         Dim Cntrow As Integer
-        Dim l As Long
-        Dim i_Value As Long
         Dim DsXml As New DataSet
         DsXml = cnvtToDs(xmlDoc)
         Try
