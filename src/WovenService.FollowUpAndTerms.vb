@@ -88,7 +88,7 @@ Partial Public Class WovenService
 
         Dim Cntrow As Integer
         Dim l As Long
-        Dim i_Value As Long
+        Dim TermsId As Long
         Dim DsXml As New DataSet
         DsXml = cnvtToDs(xmlDoc)
         Try
@@ -120,9 +120,9 @@ Partial Public Class WovenService
                     Sqlpara.DbType = DbType.Int32
                     SqlCmd.ExecuteNonQuery()
                     If Trim(CType(.Item("OpType"), String)) = "New" Then
-                        i_Value = Sqlpara.Value
+                        TermsId = Sqlpara.Value
                     Else
-                        i_Value = Val(.Item("TermsAndCondition_Id"))
+                        TermsId = Val(.Item("TermsAndCondition_Id"))
                     End If
 
                 End With
@@ -139,7 +139,7 @@ Partial Public Class WovenService
                                 .Transaction = sqlTran
                             End With
 
-                            Sqlpara = SqlCmd.Parameters.AddWithValue("@TermsAndCondition_Id", Val(i_Value))
+                            Sqlpara = SqlCmd.Parameters.AddWithValue("@TermsAndCondition_Id", Val(TermsId))
 
                             Sqlpara = SqlCmd.Parameters.AddWithValue("@Slno", Val(dt1.Rows(Cntrow)("Slno")))
                             Sqlpara = SqlCmd.Parameters.AddWithValue("@TermsAndConditions", Trim(CType(dt1.Rows(Cntrow)("TermsAndConditions"), String)))
@@ -157,7 +157,7 @@ Partial Public Class WovenService
             End If
 
             sqlTran.Commit()
-            TermsandConditionSave = i_Value
+            TermsandConditionSave = TermsId
 
         Catch sqlExc As SqlException
 
