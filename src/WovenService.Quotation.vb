@@ -15,7 +15,7 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="Quotation Save")> _
     Public Function QuotationSave(ByVal xmlDoc As XmlDocument) As String
-        Dim lngObject, lngTbsHeader As Long
+        Dim lngHeaderRow, lngTbsHeader As Long
         Dim intloop As Integer
         Dim Cmd As SqlCommand
         Dim myparam As New SqlParameter
@@ -44,7 +44,7 @@ Partial Public Class WovenService
                     .Transaction = sqlTran
                 End With
 
-                drow = dsTemp.Tables("TBS_Quotation_Header").Rows(lngObject)
+                drow = dsTemp.Tables("TBS_Quotation_Header").Rows(lngHeaderRow)
                 With drow
                     myparam = Cmd.Parameters.Add("@Quotation_No", Val(.Item("Quotation_No")))
                     myparam = Cmd.Parameters.Add("@Quotation_Date", Trim(.Item("Quotation_Date")))
