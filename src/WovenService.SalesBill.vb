@@ -344,7 +344,7 @@ Partial Public Class WovenService
                                     exgetdr = com.Parameters.Add("@WareHouse_Id", Val(wareHouse))
                                     exgetdr = com.Parameters.Add("@SerialSalesDate", Trim(.Rows(cnt).Item("SerialSalesDate")))
                                     exgetdr = com.Parameters.Add("@SalesExpDate", Trim(.Rows(cnt).Item("SalesExpDate")))
-                                    exgetdr = com.Parameters.Add("@SalesRaised", Trim("Y"))
+                                    exgetdr = com.Parameters.Add("@SalesRaised", "Y")
                                     com.ExecuteNonQuery()
                                 Next
                             End With
