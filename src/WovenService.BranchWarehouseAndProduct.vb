@@ -107,8 +107,8 @@ Partial Public Class WovenService
 #Region " Company --> Warehouse "
     <WebMethod(Description:=" Warehouse Save")> _
     Public Function WarehouseSave(ByVal xmlDoc As XmlDocument) As String
-        Dim BranchId As Long
-        Dim cmdCompanyBranchSave As SqlCommand
+        Dim WarehouseId As Long
+        Dim cmdWarehouseSave As SqlCommand
         Dim sp As New SqlParameter()
         Dim ds As New DataSet()
         ds = cnvtToDs(xmlDoc)
@@ -116,69 +116,69 @@ Partial Public Class WovenService
             Call MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
             If ds.Tables.Count <> 0 Then
-                cmdCompanyBranchSave = New SqlCommand()
+                cmdWarehouseSave = New SqlCommand()
                 sp = New SqlParameter()
-                With cmdCompanyBranchSave
+                With cmdWarehouseSave
                     .Connection = SqlCon
                     .CommandText = "USP_COMPANY_WAREHOUSE_SAVE"
                     .CommandType = CommandType.StoredProcedure
                     .Transaction = sqlTran
                 End With
                 Dim myrowHead As DataRow = ds.Tables("TBS_Company_Branch_MST").Rows(0)
-                sp = cmdCompanyBranchSave.Parameters.Add("@Warehouse_Name", Trim(myrowHead.Item("Warehouse_Name")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Head_Office", Trim(myrowHead.Item("Head_Office")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Company_Id", Val(myrowHead.Item("Company_Id")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Contact_Person", Trim(myrowHead.Item("Contact_Person")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Address1", Trim(myrowHead.Item("Address1")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Address2", Trim(myrowHead.Item("Address2")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Area_Code", Trim(myrowHead.Item("Area_Code")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@City", Trim(myrowHead.Item("City")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Zip_Code", Trim(myrowHead.Item("Zip_Code")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@State", Trim(myrowHead.Item("State")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Country", Trim(myrowHead.Item("Country")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Phone", Trim(myrowHead.Item("Phone")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Fax", Trim(myrowHead.Item("Fax")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@EmailId", Trim(myrowHead.Item("EmailId")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@VAT_No", Trim(myrowHead.Item("VAT_No")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Active", Trim(myrowHead.Item("Active")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@WebSite", Trim(myrowHead.Item("WebSite")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Remark", Trim(myrowHead.Item("Remark")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Banner", Trim(myrowHead.Item("Banner")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Prefix", Trim(myrowHead.Item("Prefix")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@mobileno", Trim(myrowHead.Item("mobileno")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@rfax", Trim(myrowHead.Item("rfax")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Defult", Trim(myrowHead.Item("Defult")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@IssueDate", Trim(myrowHead.Item("IssueDate")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@ExpiryDate", Trim(myrowHead.Item("ExpiryDate")))
+                sp = cmdWarehouseSave.Parameters.Add("@Warehouse_Name", Trim(myrowHead.Item("Warehouse_Name")))
+                sp = cmdWarehouseSave.Parameters.Add("@Head_Office", Trim(myrowHead.Item("Head_Office")))
+                sp = cmdWarehouseSave.Parameters.Add("@Company_Id", Val(myrowHead.Item("Company_Id")))
+                sp = cmdWarehouseSave.Parameters.Add("@Contact_Person", Trim(myrowHead.Item("Contact_Person")))
+                sp = cmdWarehouseSave.Parameters.Add("@Address1", Trim(myrowHead.Item("Address1")))
+                sp = cmdWarehouseSave.Parameters.Add("@Address2", Trim(myrowHead.Item("Address2")))
+                sp = cmdWarehouseSave.Parameters.Add("@Area_Code", Trim(myrowHead.Item("Area_Code")))
+                sp = cmdWarehouseSave.Parameters.Add("@City", Trim(myrowHead.Item("City")))
+                sp = cmdWarehouseSave.Parameters.Add("@Zip_Code", Trim(myrowHead.Item("Zip_Code")))
+                sp = cmdWarehouseSave.Parameters.Add("@State", Trim(myrowHead.Item("State")))
+                sp = cmdWarehouseSave.Parameters.Add("@Country", Trim(myrowHead.Item("Country")))
+                sp = cmdWarehouseSave.Parameters.Add("@Phone", Trim(myrowHead.Item("Phone")))
+                sp = cmdWarehouseSave.Parameters.Add("@Fax", Trim(myrowHead.Item("Fax")))
+                sp = cmdWarehouseSave.Parameters.Add("@EmailId", Trim(myrowHead.Item("EmailId")))
+                sp = cmdWarehouseSave.Parameters.Add("@VAT_No", Trim(myrowHead.Item("VAT_No")))
+                sp = cmdWarehouseSave.Parameters.Add("@Active", Trim(myrowHead.Item("Active")))
+                sp = cmdWarehouseSave.Parameters.Add("@WebSite", Trim(myrowHead.Item("WebSite")))
+                sp = cmdWarehouseSave.Parameters.Add("@Remark", Trim(myrowHead.Item("Remark")))
+                sp = cmdWarehouseSave.Parameters.Add("@Banner", Trim(myrowHead.Item("Banner")))
+                sp = cmdWarehouseSave.Parameters.Add("@Prefix", Trim(myrowHead.Item("Prefix")))
+                sp = cmdWarehouseSave.Parameters.Add("@mobileno", Trim(myrowHead.Item("mobileno")))
+                sp = cmdWarehouseSave.Parameters.Add("@rfax", Trim(myrowHead.Item("rfax")))
+                sp = cmdWarehouseSave.Parameters.Add("@Defult", Trim(myrowHead.Item("Defult")))
+                sp = cmdWarehouseSave.Parameters.Add("@IssueDate", Trim(myrowHead.Item("IssueDate")))
+                sp = cmdWarehouseSave.Parameters.Add("@ExpiryDate", Trim(myrowHead.Item("ExpiryDate")))
                 If Trim(myrowHead.Item("OpType")) = "New" Then
-                    sp = cmdCompanyBranchSave.Parameters.Add("@Created_By", Val(myrowHead.Item("Created_By")))
-                    sp = cmdCompanyBranchSave.Parameters.Add("@Created_Date", Trim(myrowHead.Item("Created_Date")))
+                    sp = cmdWarehouseSave.Parameters.Add("@Created_By", Val(myrowHead.Item("Created_By")))
+                    sp = cmdWarehouseSave.Parameters.Add("@Created_Date", Trim(myrowHead.Item("Created_Date")))
                 Else
-                    sp = cmdCompanyBranchSave.Parameters.Add("@Modify_By", Val(myrowHead.Item("Modify_By")))
-                    sp = cmdCompanyBranchSave.Parameters.Add("@Modify_Date", Trim(myrowHead.Item("Modify_Date")))
+                    sp = cmdWarehouseSave.Parameters.Add("@Modify_By", Val(myrowHead.Item("Modify_By")))
+                    sp = cmdWarehouseSave.Parameters.Add("@Modify_Date", Trim(myrowHead.Item("Modify_Date")))
                 End If
-                sp = cmdCompanyBranchSave.Parameters.Add("@StateCode", Trim(myrowHead.Item("StateCode")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@StateId", Val(myrowHead.Item("StateId")))
+                sp = cmdWarehouseSave.Parameters.Add("@StateCode", Trim(myrowHead.Item("StateCode")))
+                sp = cmdWarehouseSave.Parameters.Add("@StateId", Val(myrowHead.Item("StateId")))
 
-                sp = cmdCompanyBranchSave.Parameters.Add("@Optype", Trim(myrowHead.Item("OpType")))
-                sp = cmdCompanyBranchSave.Parameters.Add("@Warehouse_Id", Val(myrowHead.Item("Warehouse_Id")))
+                sp = cmdWarehouseSave.Parameters.Add("@Optype", Trim(myrowHead.Item("OpType")))
+                sp = cmdWarehouseSave.Parameters.Add("@Warehouse_Id", Val(myrowHead.Item("Warehouse_Id")))
                 sp.Direction = ParameterDirection.InputOutput
                 sp.DbType = DbType.Int32
 
-                cmdCompanyBranchSave.ExecuteNonQuery()
+                cmdWarehouseSave.ExecuteNonQuery()
                 If Trim(myrowHead.Item("OpType")) = "New" Then
-                    BranchId = sp.Value
+                    WarehouseId = sp.Value
                 Else
-                    BranchId = Val(myrowHead.Item("Warehouse_Id"))
+                    WarehouseId = Val(myrowHead.Item("Warehouse_Id"))
                 End If
             End If
             sqlTran.Commit()
-            WarehouseSave = BranchId
+            WarehouseSave = WarehouseId
         Catch sex As SqlException
             sqlTran.Rollback()
             WarehouseSave = sex.Message
         Finally
-            sp = Nothing : sqlTran = Nothing : cmdCompanyBranchSave = Nothing
+            sp = Nothing : sqlTran = Nothing : cmdWarehouseSave = Nothing
             Call DisposeConnect()
         End Try
     End Function
