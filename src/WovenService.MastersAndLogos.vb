@@ -455,13 +455,13 @@ Partial Public Class WovenService
         Dim sqlCmd As SqlCommand
         Dim paramCmd As New SqlParameter
         Dim OutPut_Event_Id As Long
-        Dim ds_Dtl_Cust As New DataSet
-        ds_Dtl_Cust = cnvtToDs(xmlDoc)
+        Dim dsEvent As New DataSet
+        dsEvent = cnvtToDs(xmlDoc)
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
 
-            If ds_Dtl_Cust.Tables.Count <> 0 Then
+            If dsEvent.Tables.Count <> 0 Then
                 sqlCmd = New SqlCommand
                 paramCmd = New SqlParameter
 
@@ -473,7 +473,7 @@ Partial Public Class WovenService
                 End With
 
                 Dim Dtrow_Row As DataRow
-                Dtrow_Row = ds_Dtl_Cust.Tables("TBS_CRM_EVENT_MST").Rows(0)
+                Dtrow_Row = dsEvent.Tables("TBS_CRM_EVENT_MST").Rows(0)
 
                 paramCmd = sqlCmd.Parameters.Add("@EVENT_TITLE", Trim(Dtrow_Row("EVENT_TITLE")))
                 If Trim(Dtrow_Row("OpType")) = "New" Then
