@@ -196,7 +196,6 @@ Partial Public Class WovenService
             If ds_Det3.Tables.Count <> 0 Then
 
                 Dim Dt_Det3 As DataRow
-                Dim i As Integer
 
                 SqlCmd = New SqlCommand
                 paramCmd = New SqlParameter
@@ -278,7 +277,6 @@ Partial Public Class WovenService
             If ds_Det3.Tables.Count <> 0 Then
 
                 Dim Dt_Det3 As DataRow
-                Dim i As Integer
 
                 SqlCmd = New SqlCommand
                 paramCmd = New SqlParameter
