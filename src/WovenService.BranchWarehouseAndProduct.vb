@@ -193,7 +193,7 @@ Partial Public Class WovenService
         Dim Server_FilesPath, ServerURL As String
         Dim Photopath As String = ""
         Dim uniqueName As String = ""
-        Dim i As Long
+        Dim ProductDetailsId As Long
 
 
         Server_FilesPath = HostingEnvironment.MapPath(Server_FilesUpload1)
@@ -264,16 +264,16 @@ Partial Public Class WovenService
                 sp.DbType = DbType.Int32
                 cmdProductDetailsSave.ExecuteNonQuery()
                 If Trim(myrowHead.Item("OpType")) = "New" Then
-                    i = sp.Value
+                    ProductDetailsId = sp.Value
                 Else
-                    i = Val(myrowHead.Item("Product_Details_Id"))
+                    ProductDetailsId = Val(myrowHead.Item("Product_Details_Id"))
                 End If
             End If
             sqlTran.Commit()
 
             If Photo IsNot Nothing AndAlso Photo.Length > 0 AndAlso Photo(0) <> Nothing Then
                 Dim imageBytes As Byte() = Photo
-                Dim apiUrl As String = String.Concat(ServerURL, i.ToString())
+                Dim apiUrl As String = String.Concat(ServerURL, ProductDetailsId.ToString())
                 Dim request As HttpWebRequest = CType(WebRequest.Create(apiUrl), HttpWebRequest)
                 request.Method = "POST"
                 request.ContentType = "multipart/form-data; boundary=------------------------" + Guid.NewGuid().ToString().Substring(0, 8)
@@ -311,7 +311,7 @@ Partial Public Class WovenService
                 End Try
             End If
 
-            ProductDetailsSave = i
+            ProductDetailsSave = ProductDetailsId
         Catch sex As SqlException
             sqlTran.Rollback()
             ProductDetailsSave = sex.Message
