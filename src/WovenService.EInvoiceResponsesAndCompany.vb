@@ -112,7 +112,7 @@ Partial Public Class WovenService
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
-            If ds.Tables.Count <> Nothing Then
+            If ds.Tables.Count <> 0 Then
                 SqlCmd = New SqlCommand
                 Param = New SqlParameter
                 With SqlCmd
@@ -121,7 +121,7 @@ Partial Public Class WovenService
                     .CommandType = CommandType.StoredProcedure
                     .Transaction = sqlTran
                 End With
-                With ds.Tables("TBL_SALES_E_Invoice_E_WAY").Rows(Nothing)
+                With ds.Tables("TBL_SALES_E_Invoice_E_WAY").Rows(0)
                     Param = SqlCmd.Parameters.Add("@SalesBillId", Val(.Item("SalesBillId")))
                     Param = SqlCmd.Parameters.Add("@Irn", Trim(CType(.Item("Irn"), String)))
                     Param = SqlCmd.Parameters.Add("@AckNo", Trim(CType(.Item("AckNo"), String)))
@@ -165,7 +165,7 @@ Partial Public Class WovenService
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
-            If ds.Tables.Count <> Nothing Then
+            If ds.Tables.Count <> 0 Then
                 SqlCmd = New SqlCommand
                 Param = New SqlParameter
                 With SqlCmd
@@ -174,7 +174,7 @@ Partial Public Class WovenService
                     .CommandType = CommandType.StoredProcedure
                     .Transaction = sqlTran
                 End With
-                With ds.Tables("TBL_SALES_E_Invoice_E_WAY").Rows(Nothing)
+                With ds.Tables("TBL_SALES_E_Invoice_E_WAY").Rows(0)
                     Param = SqlCmd.Parameters.Add("@SalesBillId", Val(.Item("SalesBillId")))
                     Param = SqlCmd.Parameters.Add("@EwbNo", Trim(CType(.Item("EwbNo"), String)))
                     Param = SqlCmd.Parameters.Add("@EwbDt", Trim(CType(.Item("EwbDt"), String)))
@@ -217,7 +217,7 @@ Partial Public Class WovenService
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
-            If ds.Tables.Count <> Nothing Then
+            If ds.Tables.Count <> 0 Then
 
                 SqlCmd = New SqlCommand
                 Param = New SqlParameter
@@ -228,7 +228,7 @@ Partial Public Class WovenService
                     .Transaction = sqlTran
                 End With
 
-                With ds.Tables("TBS_COMPANY_MST").Rows(Nothing)
+                With ds.Tables("TBS_COMPANY_MST").Rows(0)
                     Param = SqlCmd.Parameters.Add("@Company_Name", Trim(CType(.Item("Company_Name"), String)))
                     Param = SqlCmd.Parameters.Add("@Company_Code", Val(.Item("Company_Code")))
                     Param = SqlCmd.Parameters.Add("@Contact_Person", Trim(CType(.Item("Contact_Person"), String)))
@@ -330,7 +330,7 @@ Partial Public Class WovenService
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
 
-            If ds.Tables.Count <> Nothing Then
+            If ds.Tables.Count <> 0 Then
 
                 With ds.Tables("TBS_Product_Details_Update_MST")
                     For k As Int32 = 0 To .Rows.Count - 1
