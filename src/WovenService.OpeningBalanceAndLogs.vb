@@ -80,17 +80,17 @@ Partial Public Class WovenService
         Dim rowseffected, SavID As Long
         Dim chkID As Long
         Dim chkstr As String
-        Dim ScaleupDs As New DataSet
+        Dim OpeningBalanceDs As New DataSet
         Dim i As Integer
 
-        ScaleupDs = cnvtToDs(xmlDoc)
+        OpeningBalanceDs = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
-            If ScaleupDs.Tables("TBS_Branch_Wise_Opening_Balance").Rows(0).Item("Optype") = "Edit" Then
-                If ScaleupDs.Tables("TBS_Branch_Wise_Opening_Balance").Rows.Count <> 0 Then
-                    With ScaleupDs.Tables("TBS_Branch_Wise_Opening_Balance")
+            If OpeningBalanceDs.Tables("TBS_Branch_Wise_Opening_Balance").Rows(0).Item("Optype") = "Edit" Then
+                If OpeningBalanceDs.Tables("TBS_Branch_Wise_Opening_Balance").Rows.Count <> 0 Then
+                    With OpeningBalanceDs.Tables("TBS_Branch_Wise_Opening_Balance")
                         For i = 0 To .Rows.Count - 1
                             Sqlcom = New SqlCommand
                             sqlPar = New SqlParameter
@@ -117,8 +117,8 @@ Partial Public Class WovenService
                 End If
             End If
             Try
-                If ScaleupDs.Tables("TBS_Branch_Wise_Opening_Balance").Rows.Count <> 0 Then
-                    With ScaleupDs.Tables("TBS_Branch_Wise_Opening_Balance")
+                If OpeningBalanceDs.Tables("TBS_Branch_Wise_Opening_Balance").Rows.Count <> 0 Then
+                    With OpeningBalanceDs.Tables("TBS_Branch_Wise_Opening_Balance")
                         For i = 0 To .Rows.Count - 1
                             Sqlcom = New SqlCommand
                             sqlPar = New SqlParameter
@@ -253,10 +253,10 @@ Partial Public Class WovenService
         Dim rowseffected, SavID As Long
         Dim chkID As Long
         Dim chkstr As String
-        Dim ScaleupDs As New DataSet
+        Dim CompanyLogDs As New DataSet
         Dim i As Integer
 
-        ScaleupDs = cnvtToDs(xmlDoc)
+        CompanyLogDs = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
@@ -264,9 +264,9 @@ Partial Public Class WovenService
 
 
             Try
-                If ScaleupDs.Tables("tbl_CompanyLog_dtl").Rows.Count <> 0 Then
+                If CompanyLogDs.Tables("tbl_CompanyLog_dtl").Rows.Count <> 0 Then
 
-                    If ScaleupDs.Tables("tbl_CompanyLog_dtl").Rows(i).Item("OpType") = "Edit" Then
+                    If CompanyLogDs.Tables("tbl_CompanyLog_dtl").Rows(i).Item("OpType") = "Edit" Then
 
                         Sqlcom = New SqlCommand
                         sqlPar = New SqlParameter
@@ -275,12 +275,12 @@ Partial Public Class WovenService
                             .CommandText = " Delete from tbl_CompanyLog_dtl where userID=@userID"
                             .CommandType = CommandType.Text
                             .Transaction = sqlTran
-                            .Parameters.AddWithValue("@userID", ScaleupDs.Tables("tbl_CompanyLog_dtl").Rows(i).Item("UserId"))
+                            .Parameters.AddWithValue("@userID", CompanyLogDs.Tables("tbl_CompanyLog_dtl").Rows(i).Item("UserId"))
                             .ExecuteNonQuery()
                         End With
                     End If
 
-                    With ScaleupDs.Tables("tbl_CompanyLog_dtl")
+                    With CompanyLogDs.Tables("tbl_CompanyLog_dtl")
                         For i = 0 To .Rows.Count - 1
                             Sqlcom = New SqlCommand
                             sqlPar = New SqlParameter
@@ -330,20 +330,20 @@ Partial Public Class WovenService
         Dim rowseffected, SavID As Long
         Dim chkID As Long
         Dim chkstr As String
-        Dim ScaleupDs As New DataSet
+        Dim BranchLogDs As New DataSet
         Dim i As Integer
         Dim Insstr As String
 
-        ScaleupDs = cnvtToDs(xmlDoc)
+        BranchLogDs = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
 
-            If ScaleupDs.Tables("tbl_BranchLog_dtl").Rows.Count <> 0 Then
+            If BranchLogDs.Tables("tbl_BranchLog_dtl").Rows.Count <> 0 Then
 
 
-                If ScaleupDs.Tables("tbl_BranchLog_dtl").Rows(i).Item("OpType") = "Edit" Then
+                If BranchLogDs.Tables("tbl_BranchLog_dtl").Rows(i).Item("OpType") = "Edit" Then
 
                     Sqlcom = New SqlCommand
                     sqlPar = New SqlParameter
@@ -352,14 +352,14 @@ Partial Public Class WovenService
                         .CommandText = " Delete from tbl_BranchLog_dtl where Company_Id = @Company_Id and UserID = @UserID"
                         .CommandType = CommandType.Text
                         .Transaction = sqlTran
-                        .Parameters.AddWithValue("@Company_Id", ScaleupDs.Tables("tbl_BranchLog_dtl").Rows(i).Item("Company_Id"))
-                        .Parameters.AddWithValue("@UserID", ScaleupDs.Tables("tbl_BranchLog_dtl").Rows(i).Item("UserID"))
+                        .Parameters.AddWithValue("@Company_Id", BranchLogDs.Tables("tbl_BranchLog_dtl").Rows(i).Item("Company_Id"))
+                        .Parameters.AddWithValue("@UserID", BranchLogDs.Tables("tbl_BranchLog_dtl").Rows(i).Item("UserID"))
                         .ExecuteNonQuery()
                     End With
                 End If
 
 
-                With ScaleupDs.Tables("tbl_BranchLog_dtl")
+                With BranchLogDs.Tables("tbl_BranchLog_dtl")
                     For i = 0 To .Rows.Count - 1
                         Sqlcom = New SqlCommand
                         sqlPar = New SqlParameter
@@ -404,13 +404,13 @@ Partial Public Class WovenService
         Dim PvFinYear, RET_Value As String
         Dim rowseffected, SavID As Long
         Dim i As Integer
-        Dim ScaleupDs As New DataSet
+        Dim CustomerLogDs As New DataSet
 
-        ScaleupDs = cnvtToDs(xmlDoc)
+        CustomerLogDs = cnvtToDs(xmlDoc)
 
         Try
-            If ScaleupDs.Tables("tbl_CustomerLog_dtl").Rows.Count = 0 Then Exit Function
-            With ScaleupDs.Tables("tbl_CustomerLog_dtl")
+            If CustomerLogDs.Tables("tbl_CustomerLog_dtl").Rows.Count = 0 Then Exit Function
+            With CustomerLogDs.Tables("tbl_CustomerLog_dtl")
                 MakeConnect()
 
                 sqlTran = SqlCon.BeginTransaction()
@@ -454,13 +454,13 @@ Partial Public Class WovenService
         Dim PvFinYear, RET_Value As String
         Dim rowseffected, SavID As Long
         Dim i As Integer
-        Dim ScaleupDs As New DataSet
+        Dim BranchLogDs As New DataSet
 
-        ScaleupDs = cnvtToDs(xmlDoc)
+        BranchLogDs = cnvtToDs(xmlDoc)
 
         Try
-            If ScaleupDs.Tables("tbl_BranchLog_dtl").Rows.Count = 0 Then Exit Function
-            With ScaleupDs.Tables("tbl_BranchLog_dtl")
+            If BranchLogDs.Tables("tbl_BranchLog_dtl").Rows.Count = 0 Then Exit Function
+            With BranchLogDs.Tables("tbl_BranchLog_dtl")
                 MakeConnect()
 
                 sqlTran = SqlCon.BeginTransaction()
