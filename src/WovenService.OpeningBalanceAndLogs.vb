@@ -15,9 +15,7 @@ Partial Public Class WovenService
     <WebMethod(Description:="AccesImport")>
     Public Function Import_Item_From_Access(Ds As DataSet) As String
         Dim Sqlcom As SqlCommand
-        Dim RowsEffected As Integer = 0
         Dim sqlPar As SqlParameter = New SqlParameter
-        Dim iScore As Integer
         Dim count As Integer = 0
 
         Try
@@ -44,9 +42,7 @@ Partial Public Class WovenService
                 sqlPar = Sqlcom.Parameters.AddWithValue("@Product_Code", Trim(Ds.Tables("ItemMaster").Rows(i).Item("psItemCode").ToString.Substring(2)))
                 sqlPar.Direction = ParameterDirection.InputOutput
                 sqlPar.DbType = DbType.Int64
-                Dim temp As Integer = 0
-                iScore = i
-                temp = Sqlcom.ExecuteNonQuery()
+                Sqlcom.ExecuteNonQuery()
                 If Val(sqlPar.Value) > 0 Then
                     count = count + 1
                 End If
@@ -185,7 +181,7 @@ Partial Public Class WovenService
     Public Function ImportTransactionDataFromAccess(DS As DataSet, Company_ID As Long) As String
         Dim Sqlcom As SqlCommand
         Dim sqlPar As SqlParameter = New SqlParameter
-        Dim iScore As Integer = 0
+        Dim HeaderRowsAffected As Integer = 0
         Dim QtnID As Integer
 
         Try
@@ -207,7 +203,7 @@ Partial Public Class WovenService
             sqlPar = Sqlcom.Parameters.AddWithValue("@Quotaion_Id", Val(0))
             sqlPar.Direction = ParameterDirection.InputOutput
             sqlPar.DbType = DbType.Int64
-            iScore = Sqlcom.ExecuteNonQuery()
+            HeaderRowsAffected = Sqlcom.ExecuteNonQuery()
             QtnID = sqlPar.Value
             If Not QtnID = 0 Then
                 For i As Integer = 0 To DS.Tables(0).Rows.Count - 1
@@ -228,7 +224,7 @@ Partial Public Class WovenService
                 Next
             End If
             sqlTran.Commit()
-            ImportTransactionDataFromAccess = iScore.ToString
+            ImportTransactionDataFromAccess = HeaderRowsAffected.ToString
         Catch sqlexp As SqlException
             sqlTran.Rollback()
             Return sqlexp.Message
