@@ -248,15 +248,15 @@ Partial Public Class WovenService
 
         Dim SqlComm As SqlCommand
         Dim SqlParam As New SqlParameter
-        Dim DsBsnHead As New DataSet
+        Dim DsBankAssign As New DataSet
 
         Try
-            DsBsnHead = cnvtToDs(xmlDoc)
+            DsBankAssign = cnvtToDs(xmlDoc)
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction
-            If DsBsnHead.Tables.Count <> 0 Then
+            If DsBankAssign.Tables.Count <> 0 Then
 
-                For i As Integer = 0 To DsBsnHead.Tables("tblBankAssignDtl").Rows.Count - 1
+                For i As Integer = 0 To DsBankAssign.Tables("tblBankAssignDtl").Rows.Count - 1
                     SqlComm = New SqlCommand
                     SqlParam = New SqlParameter
                     With SqlComm
@@ -266,7 +266,7 @@ Partial Public Class WovenService
                         .Transaction = sqlTran
                     End With
 
-                    With DsBsnHead.Tables("tblBankAssignDtl").Rows(i)
+                    With DsBankAssign.Tables("tblBankAssignDtl").Rows(i)
 
                         SqlParam = SqlComm.Parameters.Add("@CompanyId", Val(.Item("CompanyId")))
 
