@@ -69,13 +69,9 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="Branch Wise Opening Balance Save")>
     Public Function BranchWiswOpeningBalanceSave(xmlDoc As System.Xml.XmlDocument) As String
-        Dim SSQL As String
         Dim Sqlcom As SqlCommand
         Dim sqlPar As SqlParameter = New SqlParameter
-        Dim PvFinYear As String
-        Dim rowseffected, SavID As Long
-        Dim chkID As Long
-        Dim chkstr As String
+        Dim SavID As Long
         Dim OpeningBalanceDs As New DataSet
         Dim i As Integer
 
@@ -242,13 +238,9 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="Company Log Save")>
     Public Function CompanyLogsave(xmlDoc As System.Xml.XmlDocument) As String
-        Dim SSQL As String
         Dim Sqlcom As SqlCommand
         Dim sqlPar As SqlParameter = New SqlParameter
-        Dim PvFinYear As String
-        Dim rowseffected, SavID As Long
-        Dim chkID As Long
-        Dim chkstr As String
+        Dim SavID As Long
         Dim CompanyLogDs As New DataSet
         Dim i As Integer
 
@@ -319,16 +311,11 @@ Partial Public Class WovenService
     <WebMethod(Description:="Branch Log Save")>
     Public Function BranchLogsave(xmlDoc As System.Xml.XmlDocument) As String
 
-        Dim Sqlstr, SSQL As String
         Dim Sqlcom As SqlCommand
         Dim sqlPar As SqlParameter = New SqlParameter
-        Dim PvFinYear, tst As String
-        Dim rowseffected, SavID As Long
-        Dim chkID As Long
-        Dim chkstr As String
+        Dim SavID As Long
         Dim BranchLogDs As New DataSet
         Dim i As Integer
-        Dim Insstr As String
 
         BranchLogDs = cnvtToDs(xmlDoc)
 
@@ -394,11 +381,9 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="Customer Log Delete")>
     Public Function CustomerLogDelete(xmlDoc As System.Xml.XmlDocument) As String
-        Dim SSQL As String
         Dim Sqlcom As SqlCommand
         Dim sqlPar As SqlParameter = New SqlParameter
-        Dim PvFinYear, RET_Value As String
-        Dim rowseffected, SavID As Long
+        Dim SavID As Long
         Dim i As Integer
         Dim CustomerLogDs As New DataSet
 
@@ -444,11 +429,9 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="Branch Log Delete")>
     Public Function BranchLogDelete(xmlDoc As System.Xml.XmlDocument) As String
-        Dim SSQL As String
         Dim Sqlcom As SqlCommand
         Dim sqlPar As SqlParameter = New SqlParameter
-        Dim PvFinYear, RET_Value As String
-        Dim rowseffected, SavID As Long
+        Dim SavID As Long
         Dim i As Integer
         Dim BranchLogDs As New DataSet
 
