@@ -253,7 +253,6 @@ Partial Public Class WovenService
 #Region "Gallery..."
     <WebMethod(Description:="Upload File")>
     Public Function UploadFile(ByVal f() As Byte, ByVal fileName As String) As String
-        Dim UploadFileNam As String
         Try
             Dim ms As New MemoryStream(f)
             If Not Directory.Exists(HostingEnvironment.MapPath(Server_FilesUpload)) Then
@@ -269,8 +268,7 @@ Partial Public Class WovenService
             ms.Close()
             fs.Close()
             fs.Dispose()
-            UploadFileNam = HostingEnvironment.MapPath(Server_FilesUpload) & fileName
-            Return UploadFileNam
+            Return HostingEnvironment.MapPath(Server_FilesUpload) & fileName
         Catch ex As Exception
 
         End Try
