@@ -80,7 +80,7 @@ Partial Public Class WovenService
             Dim XmlDoc As New XmlDocument()
             XmlDoc = Me.GetXMLDoc(DS)
             Return XmlDoc
-        Catch SqlExc As Exception
+        Catch ex As Exception
             DisposeConnect()
             Throw
         End Try
@@ -316,7 +316,7 @@ Partial Public Class WovenService
             Dim XmlDoc As New XmlDocument()
             XmlDoc = Me.GetXMLDoc(DS)
             Return XmlDoc
-        Catch SqlExc As Exception
+        Catch ex As Exception
             DisposeConnect()
             Throw
         End Try
@@ -329,7 +329,7 @@ Partial Public Class WovenService
             ReturnDatasetFromQuery_FromBHouseDB = DS
             SqlDataAdap = New SqlDataAdapter(StrQry, System.Configuration.ConfigurationSettings.AppSettings("BHouseConnectionString"))
             SqlDataAdap.Fill(DS)
-        Catch SqlExc As Exception
+        Catch ex As Exception
         End Try
     End Function
     <WebMethod()> _
