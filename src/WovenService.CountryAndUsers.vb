@@ -26,7 +26,7 @@ Partial Public Class WovenService
                 With SqlCmd
                     .Connection = SqlCon
                     .CommandText = "rCountrySave"
-                    .CommandType = 4
+                    .CommandType = CommandType.StoredProcedure
                     .Transaction = sqlTran
                 End With
                 With DS.Tables("tblCountryMst").Rows(0)
@@ -61,7 +61,7 @@ Partial Public Class WovenService
             With SqlCmd
                 .Connection = SqlCon
                 .CommandText = "rCountryDelete"
-                .CommandType = 4
+                .CommandType = CommandType.StoredProcedure
                 .Transaction = sqlTran
             End With
             SqlParam = SqlCmd.Parameters.Add("@CountryId", Val(intCountryId))
@@ -94,7 +94,7 @@ Partial Public Class WovenService
                 With SqlCmd
                     .Connection = SqlCon
                     .CommandText = "USP_USER_SAVE"
-                    .CommandType = 4
+                    .CommandType = CommandType.StoredProcedure
                     .Transaction = sqlTran
                 End With
                 With DS.Tables("TBS_USER_MST").Rows(0)
@@ -157,7 +157,7 @@ Partial Public Class WovenService
             With SqlCmd
                 .Connection = SqlCon
                 .CommandText = "bUserDet"
-                .CommandType = 4
+                .CommandType = CommandType.StoredProcedure
             End With
             SqlParam = SqlCmd.Parameters.Add("@Userid", Val(lngUserid))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
@@ -191,7 +191,7 @@ Partial Public Class WovenService
                 With SqlCmd
                     .Connection = SqlCon
                     .CommandText = "USP_CUSTOMER_USER_SAVE"
-                    .CommandType = 4
+                    .CommandType = CommandType.StoredProcedure
                     .Transaction = sqlTran
                 End With
                 With DS.Tables("TBS_CUSTOMER_USER_MST").Rows(0)
@@ -260,7 +260,7 @@ Partial Public Class WovenService
             With SqlCmd
                 .Connection = SqlCon
                 .CommandText = "bUserDet"
-                .CommandType = 4
+                .CommandType = CommandType.StoredProcedure
             End With
             SqlParam = SqlCmd.Parameters.Add("@Userid", Val(lngUserid))
             SqlDataAdap = New SqlDataAdapter(SqlCmd)
