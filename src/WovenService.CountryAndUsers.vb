@@ -12,7 +12,6 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="Country Master Save")>
     Public Function rCountrySave(ByVal xmlDoc As XmlDocument) As String
-        Dim l_Trans As Long
         Dim DS As New DataSet
         DS = cnvtToDs(xmlDoc)
         Dim SqlCmd As SqlCommand
@@ -146,7 +145,6 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="User Details To Get")> _
     Public Function UserRet(ByVal lngUserid As Integer) As XmlDocument
-        Dim lngRetVal As Long
         Dim SqlCmd As SqlCommand
         Dim SqlParam As New SqlParameter
         DS = New DataSet()
@@ -249,7 +247,6 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="User Details To Get")> _
     Public Function CustUserRet(ByVal lngUserid As Integer) As XmlDocument
-        Dim lngRetVal As Long
         Dim SqlCmd As SqlCommand
         Dim SqlParam As New SqlParameter
         DS = New DataSet()
