@@ -164,7 +164,7 @@ Partial Public Class WovenService
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             UserRet = xmlDoc
-        Catch SqlExc As Exception
+        Catch ex As Exception
             DisposeConnect()
             Throw
         End Try
@@ -266,7 +266,7 @@ Partial Public Class WovenService
             Dim xmlDoc As New XmlDocument
             xmlDoc = GetXMLDoc(DS)
             CustUserRet = xmlDoc
-        Catch SqlExc As Exception
+        Catch ex As Exception
             DisposeConnect()
             Throw
         End Try
