@@ -27,9 +27,7 @@ Partial Public Class WovenService
         Dim rows As DataRow
         Dim erow As Integer
         Dim Delivery_Chellan_Id As Long
-        Dim ErrMsg, Details_Id As String
 
-        Dim ChellanId As Long
         ds = cnvtToDs(xmlDoc)
 
         Try
