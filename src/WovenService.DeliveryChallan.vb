@@ -228,7 +228,7 @@ Partial Public Class WovenService
                                     SqlParam_Chellan = sqlcmd_Chellan.Parameters.Add("@SerialId", Val(.Rows(erow)("SerialId")))
                                     SqlParam_Chellan = sqlcmd_Chellan.Parameters.Add("@ProductId", Val(.Rows(erow)("ProductId")))
                                     SqlParam_Chellan = sqlcmd_Chellan.Parameters.Add("@BranchId", Val(.Rows(erow)("BranchId")))
-                                    SqlParam_Chellan = sqlcmd_Chellan.Parameters.Add("@DCRaised", Trim("Y"))
+                                    SqlParam_Chellan = sqlcmd_Chellan.Parameters.Add("@DCRaised", "Y")
                                     sqlcmd_Chellan.ExecuteNonQuery()
                                 Next
                             End With
