@@ -22,7 +22,7 @@ Partial Public Class WovenService
         Dim sqlCmd As SqlClient.SqlCommand
         Dim i As Integer
         Dim Id As Long
-        Dim AcId As Long
+        Dim HeaderRowIndex As Long
         Dim param As New SqlClient.SqlParameter
         dsDataSet = cnvtToDs(xmlDoc)
         Try
@@ -39,7 +39,7 @@ Partial Public Class WovenService
                     .Transaction = sqlTran
                 End With
                 Dim mRow As DataRow
-                mRow = dsDataSet.Tables("TBS_Material_TransRec_Header").Rows(AcId)
+                mRow = dsDataSet.Tables("TBS_Material_TransRec_Header").Rows(HeaderRowIndex)
 
                 param = sqlCmd.Parameters.Add("@Branch_Id", Val(mRow("Branch_Id")))
                 param = sqlCmd.Parameters.Add("@FromBranch_Id", Val(mRow("FromBranch_Id")))
