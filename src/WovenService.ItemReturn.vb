@@ -16,7 +16,7 @@ Partial Public Class WovenService
 #Region "Item Return from Customer"
     <WebMethod(Description:="ItemReturnFromCustomers Save")> _
     Public Function ItemReturnFromCust(ByVal xmlDoc As XmlDocument) As String
-        Dim dsHeader As Long
+        Dim HeaderRowIndex As Long
         Dim cnt As Integer
         Dim cmd As SqlClient.SqlCommand
         Dim WarehouseId As Long
@@ -39,7 +39,7 @@ Partial Public Class WovenService
                     .CommandText = "USP_ItemReturnFromCust_Header"
                     .Transaction = sqlTran
                 End With
-                With ds.Tables("TBS_Item_RetFromCus_Header").Rows(dsHeader)
+                With ds.Tables("TBS_Item_RetFromCus_Header").Rows(HeaderRowIndex)
                     param = cmd.Parameters.Add("@Return_no", Val(.Item("Return_no")))
                     param = cmd.Parameters.Add("@Return_date", Trim(.Item("Return_date")))
                     param = cmd.Parameters.Add("@Company_Id", Val(.Item("Company_Id")))
