@@ -138,7 +138,7 @@ Partial Public Class WovenService
                         End With
                     End If
 
-                Catch xC As System.NullReferenceException
+                Catch ex As System.NullReferenceException
 
                 End Try
 
@@ -161,7 +161,7 @@ Partial Public Class WovenService
                             Next
                         End With
                     End If
-                Catch xC As System.NullReferenceException
+                Catch ex As System.NullReferenceException
 
                 End Try
 
@@ -190,7 +190,7 @@ Partial Public Class WovenService
                             Next
                         End With
                     End If
-                Catch xC As System.NullReferenceException
+                Catch ex As System.NullReferenceException
 
                 End Try
 
@@ -214,7 +214,7 @@ Partial Public Class WovenService
                             Next
                         End With
                     End If
-                Catch xC As System.NullReferenceException
+                Catch ex As System.NullReferenceException
 
                 End Try
 
@@ -243,7 +243,7 @@ Partial Public Class WovenService
                                 Next
                             End With
                         End If
-                    Catch xC As System.NullReferenceException
+                    Catch ex As System.NullReferenceException
 
                     End Try
                 End If
