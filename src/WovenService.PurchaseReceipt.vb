@@ -22,7 +22,7 @@ Partial Public Class WovenService
         Dim j As Integer
         Dim PoReceipt As Long
         Dim i As Integer
-        Dim SerialNo As String
+        Dim HeaderOpType As String
         Dim Comand As SqlCommand
         Dim Perameter As New SqlParameter
         Dim Warehouseid, companyid, Branchid As Integer
@@ -79,7 +79,7 @@ Partial Public Class WovenService
                         Perameter = Comand.Parameters.Add("@PoType", Trim(.Item("PoType")))
                         Perameter = Comand.Parameters.Add("@ExciseAmt", Val(.Item("ExciseAmt")))
                         Perameter = Comand.Parameters.Add("@OpType", Trim(.Item("OpType")))
-                        SerialNo = Trim(.Item("OpType"))
+                        HeaderOpType = Trim(.Item("OpType"))
                         Perameter = Comand.Parameters.Add("@LandingCost", Format(Val(.Item("LandingCost")), Gen_Roundoff_Format))
                         Perameter = Comand.Parameters.Add("@StateId", Val(.Item("StateId")))
                         Perameter = Comand.Parameters.Add("@PlaceofSupply", Trim(.Item("PlaceofSupply")))
@@ -214,7 +214,7 @@ Partial Public Class WovenService
                                         Perameter = Comand.Parameters.Add("@BranchId", Val(Branchid))
                                         Perameter = Comand.Parameters.Add("@CompanyId", Val(companyid))
                                         Perameter = Comand.Parameters.Add("@Type", Trim("G"))
-                                        Perameter = Comand.Parameters.Add("@OPType", Trim(SerialNo))
+                                        Perameter = Comand.Parameters.Add("@OPType", Trim(HeaderOpType))
 
                                         Comand.ExecuteNonQuery()
                                     End With
