@@ -213,8 +213,8 @@ Partial Public Class WovenService
                                         Perameter = Comand.Parameters.Add("@ExpiryDate", Trim(.Item("ExpiryDate")))
                                         Perameter = Comand.Parameters.Add("@BranchId", Val(Branchid))
                                         Perameter = Comand.Parameters.Add("@CompanyId", Val(companyid))
-                                        Perameter = Comand.Parameters.Add("@Type", Trim("G"))
-                                        Perameter = Comand.Parameters.Add("@OPType", Trim(HeaderOpType))
+                                        Perameter = Comand.Parameters.Add("@Type", "G")
+                                        Perameter = Comand.Parameters.Add("@OPType", HeaderOpType)
 
                                         Comand.ExecuteNonQuery()
                                     End With
