@@ -249,16 +249,16 @@ Partial Public Class WovenService
         Dim Comand As SqlCommand
         Dim Perameter As New SqlParameter
 
-        Dim POReceiptDataset As New DataSet
-        POReceiptDataset = cnvtToDs(xmlDoc)
+        Dim SchedulerDataset As New DataSet
+        SchedulerDataset = cnvtToDs(xmlDoc)
 
         Try
             MakeConnect()
             sqlTran = SqlCon.BeginTransaction()
 
-            If POReceiptDataset.Tables.Count <> 0 Then
+            If SchedulerDataset.Tables.Count <> 0 Then
 
-                With POReceiptDataset.Tables("TBL_REPORT_SCHEDULER")
+                With SchedulerDataset.Tables("TBL_REPORT_SCHEDULER")
                     Comand = New SqlCommand
 
                     Perameter = New SqlParameter
@@ -266,8 +266,8 @@ Partial Public Class WovenService
                     Try
                         'Save Sub Details   
 
-                        If POReceiptDataset.Tables("TBL_REPORT_SCHEDULER").Rows.Count <> 0 Then
-                            With POReceiptDataset.Tables("TBL_REPORT_SCHEDULER")
+                        If SchedulerDataset.Tables("TBL_REPORT_SCHEDULER").Rows.Count <> 0 Then
+                            With SchedulerDataset.Tables("TBL_REPORT_SCHEDULER")
                                 For i = 0 To .Rows.Count - 1
                                     Comand = New SqlCommand
 
