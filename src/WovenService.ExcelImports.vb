@@ -16,7 +16,7 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="City Master Save")> _
     Public Function CityMasterSave(ByVal xmlDoc As XmlDocument) As String
-        Dim lngCount As Long
+        Dim lngCityId As Long
         Dim sqlComm As SqlCommand
         Dim sqlParam As SqlParameter = New SqlParameter
         Dim ds As New DataSet
@@ -54,14 +54,14 @@ Partial Public Class WovenService
 
                     sqlComm.ExecuteNonQuery()
                     If Trim(.Item("OpType")) = "New" Then
-                        lngCount = sqlParam.Value
+                        lngCityId = sqlParam.Value
                     Else
-                        lngCount = Val(.Item("City_Id"))
+                        lngCityId = Val(.Item("City_Id"))
                     End If
                 End With
             End If
             sqlTran.Commit()
-            Return lngCount
+            Return lngCityId
         Catch Exp As SqlException
             sqlTran.Rollback()
             Return Exp.Message
