@@ -342,23 +342,23 @@ Partial Public Class WovenService
             Try
                 If ds.Tables("TblSlnoDtl").Rows.Count <> 0 Then
 
-                    Dim IDLoop As String = ""
+                    Dim SerialIdList As String = ""
                     Dim Wareid As Long
                     Dim brachId As Long
-                    Dim Ty As Char
-                    Dim STR As String
+                    Dim SerialType As Char
+                    Dim strCondition As String
                     Dim ROWCOUNTD As Integer
                     For ROWCOUNTD = 0 To ds.Tables(0).Rows.Count - 1
-                        IDLoop = IDLoop + CLng(Val(ds.Tables(0).Rows(ROWCOUNTD).Item("SerialId"))).ToString + ","
+                        SerialIdList = SerialIdList + CLng(Val(ds.Tables(0).Rows(ROWCOUNTD).Item("SerialId"))).ToString + ","
                     Next
-                    IDLoop = Left(IDLoop, IDLoop.Length - 1).ToString
+                    SerialIdList = Left(SerialIdList, SerialIdList.Length - 1).ToString
                     brachId = ds.Tables(0).Rows(0).Item("BranchId")
                     Wareid = ds.Tables(0).Rows(0).Item("WareHouseId")
-                    Ty = ds.Tables(0).Rows(0).Item("Type")
+                    SerialType = ds.Tables(0).Rows(0).Item("Type")
 
-                    STR = " SerialId not in (" & IDLoop & ")"
-                    STR = STR + "  and WareHouseId = " & Val(Wareid).ToString
-                    STR = STR + "  and Type ='" & Ty.ToString.Replace("'", "''") & "'"
+                    strCondition = " SerialId not in (" & SerialIdList & ")"
+                    strCondition = strCondition + "  and WareHouseId = " & Val(Wareid).ToString
+                    strCondition = strCondition + "  and Type ='" & SerialType.ToString.Replace("'", "''") & "'"
                     With ds.Tables("TblSlnoDtl")
                         sqlComm = New SqlCommand
                         sqlParam = New SqlParameter
@@ -366,7 +366,7 @@ Partial Public Class WovenService
                         sqlComm.CommandText = "USP_OpeningSlNo_Delete"
                         sqlComm.CommandType = CommandType.StoredProcedure
                         sqlComm.Transaction = sqlTran
-                        sqlParam = sqlComm.Parameters.AddWithValue("@Strcon", Trim(STR))
+                        sqlParam = sqlComm.Parameters.AddWithValue("@Strcon", Trim(strCondition))
                         sqlComm.ExecuteNonQuery()
                     End With
                 End If
