@@ -351,7 +351,7 @@ Partial Public Class WovenService
                     For ROWCOUNTD = 0 To ds.Tables(0).Rows.Count - 1
                         SerialIdList = SerialIdList + CLng(Val(ds.Tables(0).Rows(ROWCOUNTD).Item("SerialId"))).ToString + ","
                     Next
-                    SerialIdList = Left(SerialIdList, SerialIdList.Length - 1).ToString
+                    SerialIdList = Left(SerialIdList, SerialIdList.Length - 1)
                     brachId = ds.Tables(0).Rows(0).Item("BranchId")
                     Wareid = ds.Tables(0).Rows(0).Item("WareHouseId")
                     SerialType = ds.Tables(0).Rows(0).Item("Type")
