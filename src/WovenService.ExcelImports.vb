@@ -75,7 +75,7 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="Product Excel Save")> _
     Public Function ExcelProduct(ByVal xmlDoc As XmlDocument) As String
-        Dim lngCount As Long
+        Dim lngFirstRow As Long
         Dim I As Integer
 
         Dim sqlComm As SqlCommand
@@ -97,7 +97,7 @@ Partial Public Class WovenService
                 .CommandText = "USP_Product_ExcelDelete"
                 .Transaction = sqlTran
             End With
-            With ds.Tables("productUpload").Rows(lngCount)
+            With ds.Tables("productUpload").Rows(lngFirstRow)
                 sqlParam = sqlComm.Parameters.Add("@CompanyId", Val(.Item("CompanyId")))
             End With
             sqlComm.ExecuteNonQuery()
@@ -142,7 +142,7 @@ Partial Public Class WovenService
                 .CommandText = "ProductUpload_Method"
                 .Transaction = sqlTran
             End With
-            With ds.Tables("productUpload").Rows(lngCount)
+            With ds.Tables("productUpload").Rows(lngFirstRow)
                 sqlParam = sqlComm.Parameters.Add("@CompanyId", Val(.Item("CompanyId")))
                 sqlParam = sqlComm.Parameters.Add("@FinYr", Val(.Item("FinYr")))
                 sqlParam = sqlComm.Parameters.Add("@BranchId", Val(.Item("BranchId")))
@@ -164,7 +164,7 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="OutStandingBills Excel Save")> _
     Public Function ExcelOutStandingBills(ByVal xmlDoc As XmlDocument) As String
-        Dim lngCount As Long
+        Dim lngFirstRow As Long
         Dim I As Integer
 
         Dim sqlComm As SqlCommand
@@ -187,7 +187,7 @@ Partial Public Class WovenService
                 .CommandText = "USP_Customer_OutStandingBills_ExcelDelete"
                 .Transaction = sqlTran
             End With
-            With ds.Tables("OPEN_DTL_Upload").Rows(lngCount)
+            With ds.Tables("OPEN_DTL_Upload").Rows(lngFirstRow)
                 sqlParam = sqlComm.Parameters.Add("@Customer_Code", Trim(.Item("Customer_Code")))
             End With
             sqlComm.ExecuteNonQuery()
