@@ -347,9 +347,9 @@ Partial Public Class WovenService
                     Dim brachId As Long
                     Dim SerialType As Char
                     Dim strCondition As String
-                    Dim ROWCOUNTD As Integer
-                    For ROWCOUNTD = 0 To ds.Tables(0).Rows.Count - 1
-                        SerialIdList = SerialIdList + CLng(Val(ds.Tables(0).Rows(ROWCOUNTD).Item("SerialId"))).ToString + ","
+                    Dim rowIndex As Integer
+                    For rowIndex = 0 To ds.Tables(0).Rows.Count - 1
+                        SerialIdList = SerialIdList + CLng(Val(ds.Tables(0).Rows(rowIndex).Item("SerialId"))).ToString + ","
                     Next
                     SerialIdList = Left(SerialIdList, SerialIdList.Length - 1)
                     brachId = ds.Tables(0).Rows(0).Item("BranchId")
