@@ -184,11 +184,11 @@ Partial Public Class WovenService
 
     <WebMethod(Description:="Bill Payment Save")> _
 Public Function BillPaymentSave(ByVal xmlDoc As XmlDocument) As String
-        Dim POsqlCmd As SqlCommand
+        Dim BillPaymentCmd As SqlCommand
         Dim Sparam As New SqlParameter
         Dim BillPaymentId As Long
         Dim BillPaymentDs As New DataSet
-        Dim PODetailRow As DataRow
+        Dim BillPaymentRow As DataRow
         Dim i As Integer
         '============================================================================
         Dim HeaderIndex As Long
@@ -199,80 +199,80 @@ Public Function BillPaymentSave(ByVal xmlDoc As XmlDocument) As String
             sqlTran = SqlCon.BeginTransaction
             If Not BillPaymentDs.Tables.Count = 0 Then
                 '--------------------------------- Open Save -----------------------------------
-                POsqlCmd = New SqlCommand
+                BillPaymentCmd = New SqlCommand
                 Sparam = New SqlParameter
-                With POsqlCmd
+                With BillPaymentCmd
                     .Connection = Me.SqlCon
                     .CommandType = CommandType.StoredProcedure
                     .CommandText = "USP_Bill_Payment_Header_Save"
                     .Transaction = sqlTran
                 End With
                 With BillPaymentDs.Tables("TBS_Bill_Payment_Header")
-                    PODetailRow = .Rows.Item(HeaderIndex)
-                    Sparam = POsqlCmd.Parameters.Add("@Bill_Payment_No", Val(PODetailRow("Bill_Payment_No")))
-                    Sparam = POsqlCmd.Parameters.Add("@Bill_Payment_Date", Trim(PODetailRow("Bill_Payment_Date")))
-                    Sparam = POsqlCmd.Parameters.Add("@Company_Id", Val(PODetailRow("Company_Id")))
-                    Sparam = POsqlCmd.Parameters.Add("@Supplier_Id", Val(PODetailRow("Supplier_Id")))
-                    Sparam = POsqlCmd.Parameters.Add("@Mode_Of_Payment", Trim(PODetailRow("Mode_Of_Payment")))
-                    Sparam = POsqlCmd.Parameters.Add("@Bill_Payment_Amount", Val(PODetailRow("Bill_Payment_Amount")))
-                    Sparam = POsqlCmd.Parameters.Add("@Mode_Of_Payment_No", Trim(PODetailRow("Mode_Of_Payment_No")))
-                    Sparam = POsqlCmd.Parameters.Add("@Mode_Of_Payment_Date", Trim(PODetailRow("Mode_Of_Payment_Date")))
-                    Sparam = POsqlCmd.Parameters.Add("@Bank_Name", Trim(PODetailRow("Bank_Name")))
-                    Sparam = POsqlCmd.Parameters.Add("@Remarks", Trim(PODetailRow("Remarks")))
-                    Sparam = POsqlCmd.Parameters.Add("@Branch_Id", Val(PODetailRow("Branch_Id")))
-                    Sparam = POsqlCmd.Parameters.Add("@BankId", Val(PODetailRow("BankId")))
-                    Sparam = POsqlCmd.Parameters.Add("@AgainstBill", Trim(PODetailRow("AgainstBill")))
-                    Sparam = POsqlCmd.Parameters.Add("@PDC", Trim(PODetailRow("PDC")))
-                    Sparam = POsqlCmd.Parameters.Add("@PdcDate", Trim(PODetailRow("PdcDate")))
-                    Sparam = POsqlCmd.Parameters.Add("@PaymentReq_Id", Val(PODetailRow("PaymentReq_Id")))
-                    Sparam = POsqlCmd.Parameters.Add("@PaymentReqDate", Trim(PODetailRow("PaymentReqDate")))
-                    Sparam = POsqlCmd.Parameters.Add("@Created_by", Val(PODetailRow("Created_by")))
-                    Sparam = POsqlCmd.Parameters.Add("@Created_on", Trim(PODetailRow("Created_on")))
-                    Sparam = POsqlCmd.Parameters.Add("@Modified_by", Val(PODetailRow("Modified_by")))
-                    Sparam = POsqlCmd.Parameters.Add("@Modified_on", Trim(PODetailRow("Modified_on")))
-                    Sparam = POsqlCmd.Parameters.Add("@Fiscal_Year", Trim(PODetailRow("Fiscal_Year")))
-                    Sparam = POsqlCmd.Parameters.Add("@Paymode", Trim(PODetailRow("Paymode")))
-                    Sparam = POsqlCmd.Parameters.Add("@OpType", Trim(PODetailRow("OpType")))
-                    Sparam = POsqlCmd.Parameters.Add("@Bill_Payment_Id", Val(PODetailRow("Bill_Payment_Id")))
+                    BillPaymentRow = .Rows.Item(HeaderIndex)
+                    Sparam = BillPaymentCmd.Parameters.Add("@Bill_Payment_No", Val(BillPaymentRow("Bill_Payment_No")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Bill_Payment_Date", Trim(BillPaymentRow("Bill_Payment_Date")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Company_Id", Val(BillPaymentRow("Company_Id")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Supplier_Id", Val(BillPaymentRow("Supplier_Id")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Mode_Of_Payment", Trim(BillPaymentRow("Mode_Of_Payment")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Bill_Payment_Amount", Val(BillPaymentRow("Bill_Payment_Amount")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Mode_Of_Payment_No", Trim(BillPaymentRow("Mode_Of_Payment_No")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Mode_Of_Payment_Date", Trim(BillPaymentRow("Mode_Of_Payment_Date")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Bank_Name", Trim(BillPaymentRow("Bank_Name")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Remarks", Trim(BillPaymentRow("Remarks")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Branch_Id", Val(BillPaymentRow("Branch_Id")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@BankId", Val(BillPaymentRow("BankId")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@AgainstBill", Trim(BillPaymentRow("AgainstBill")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@PDC", Trim(BillPaymentRow("PDC")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@PdcDate", Trim(BillPaymentRow("PdcDate")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@PaymentReq_Id", Val(BillPaymentRow("PaymentReq_Id")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@PaymentReqDate", Trim(BillPaymentRow("PaymentReqDate")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Created_by", Val(BillPaymentRow("Created_by")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Created_on", Trim(BillPaymentRow("Created_on")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Modified_by", Val(BillPaymentRow("Modified_by")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Modified_on", Trim(BillPaymentRow("Modified_on")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Fiscal_Year", Trim(BillPaymentRow("Fiscal_Year")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Paymode", Trim(BillPaymentRow("Paymode")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@OpType", Trim(BillPaymentRow("OpType")))
+                    Sparam = BillPaymentCmd.Parameters.Add("@Bill_Payment_Id", Val(BillPaymentRow("Bill_Payment_Id")))
                     Sparam.Direction = ParameterDirection.InputOutput
                     Sparam.DbType = DbType.Int64
                 End With
-                POsqlCmd.ExecuteNonQuery()
+                BillPaymentCmd.ExecuteNonQuery()
 
-                If Trim(PODetailRow("OpType")) = "New" Then
+                If Trim(BillPaymentRow("OpType")) = "New" Then
                     BillPaymentId = Sparam.Value
                 Else
-                    BillPaymentId = Val(PODetailRow("Bill_Payment_Id"))
+                    BillPaymentId = Val(BillPaymentRow("Bill_Payment_Id"))
 
                 End If
 
-                PODetailRow = Nothing
+                BillPaymentRow = Nothing
                 '--------------------------------- Detail Save -----------------------------------
                 Try
                     If Not BillPaymentDs.Tables("TBS_Bill_Payment_Detail").Rows.Count = 0 Then
                         With BillPaymentDs.Tables("TBS_Bill_Payment_Detail")
                             For i = 0 To .Rows.Count - 1
-                                POsqlCmd = New SqlCommand
+                                BillPaymentCmd = New SqlCommand
                                 Sparam = New SqlParameter
-                                POsqlCmd.Connection = Me.SqlCon
-                                POsqlCmd.CommandText = "USP_Bill_Payment_Detail_Save"
-                                POsqlCmd.CommandType = CommandType.StoredProcedure
-                                POsqlCmd.Transaction = sqlTran
-                                Sparam = POsqlCmd.Parameters.Add("@Bill_Payment_Id", Val(BillPaymentId))
-                                Sparam = POsqlCmd.Parameters.Add("@Ledger_id", Val(.Rows(i)("Ledger_id")))
-                                Sparam = POsqlCmd.Parameters.Add("@PO_Receipt_Id", Val(.Rows(i)("PO_Receipt_Id")))
-                                Sparam = POsqlCmd.Parameters.Add("@JVDtlId", Val(.Rows(i)("JVDtlId")))
-                                Sparam = POsqlCmd.Parameters.Add("@Bill_Amount_Paid", Val(.Rows(i)("Bill_Amount_Paid")))
-                                Sparam = POsqlCmd.Parameters.Add("@Particulars", Trim(.Rows(i)("Particulars")))
-                                Sparam = POsqlCmd.Parameters.Add("@BillType", Trim(.Rows(i)("BillType")))
-                                Sparam = POsqlCmd.Parameters.Add("@OpenDtlId", Val(.Rows(i)("OpenDtlId")))
-                                Sparam = POsqlCmd.Parameters.Add("@RefBillNo", Trim(.Rows(i)("RefBillNo")))
-                                Sparam = POsqlCmd.Parameters.Add("@RefBillDate", Trim(.Rows(i)("RefBillDate")))
-                                Sparam = POsqlCmd.Parameters.Add("@VoucherDtlId", Val(.Rows(i)("VoucherDtlId")))
-                                Sparam = POsqlCmd.Parameters.Add("@vouchertype", Trim(.Rows(i)("VoucherType")))
-                                Sparam = POsqlCmd.Parameters.Add("@AmtType", Trim(.Rows(i)("AmtType")))
-                                Sparam = POsqlCmd.Parameters.Add("@OpType", Trim(.Rows(i)("OpType")))
-                                POsqlCmd.ExecuteNonQuery()
+                                BillPaymentCmd.Connection = Me.SqlCon
+                                BillPaymentCmd.CommandText = "USP_Bill_Payment_Detail_Save"
+                                BillPaymentCmd.CommandType = CommandType.StoredProcedure
+                                BillPaymentCmd.Transaction = sqlTran
+                                Sparam = BillPaymentCmd.Parameters.Add("@Bill_Payment_Id", Val(BillPaymentId))
+                                Sparam = BillPaymentCmd.Parameters.Add("@Ledger_id", Val(.Rows(i)("Ledger_id")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@PO_Receipt_Id", Val(.Rows(i)("PO_Receipt_Id")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@JVDtlId", Val(.Rows(i)("JVDtlId")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@Bill_Amount_Paid", Val(.Rows(i)("Bill_Amount_Paid")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@Particulars", Trim(.Rows(i)("Particulars")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@BillType", Trim(.Rows(i)("BillType")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@OpenDtlId", Val(.Rows(i)("OpenDtlId")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@RefBillNo", Trim(.Rows(i)("RefBillNo")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@RefBillDate", Trim(.Rows(i)("RefBillDate")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@VoucherDtlId", Val(.Rows(i)("VoucherDtlId")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@vouchertype", Trim(.Rows(i)("VoucherType")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@AmtType", Trim(.Rows(i)("AmtType")))
+                                Sparam = BillPaymentCmd.Parameters.Add("@OpType", Trim(.Rows(i)("OpType")))
+                                BillPaymentCmd.ExecuteNonQuery()
                             Next i
                         End With
                     End If
@@ -289,7 +289,7 @@ Public Function BillPaymentSave(ByVal xmlDoc As XmlDocument) As String
             Return (ex.Message)
 
         Finally
-            POsqlCmd = Nothing
+            BillPaymentCmd = Nothing
             Sparam = Nothing
             sqlTran = Nothing
             Me.DisposeConnect()
